@@ -26,4 +26,13 @@ Partial Public Class E_Link
         End Try
 
     End Sub
+
+    ''' <summary>
+    ''' Serves the client on a thread of its own, so Listening goes on accepting.
+    ''' </summary>
+    Private Sub startClient(ByVal Client As TcpClient)
+        Dim Sessione As New System.Threading.Thread(AddressOf New ManageMSG(Client, Porta).b)
+        Sessione.IsBackground = True
+        Sessione.Start()
+    End Sub
 End Class

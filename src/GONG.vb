@@ -594,7 +594,7 @@ Public Class GONG
                                             Conversione_File(i, tmb_path, False, Nothing)
                                             Conversione_File(i, GNG_File_Mensa, False, Nothing)
 
-                                            File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\Log\" & "N_TMB.txt", 0)
+                                            File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\LOG\" & "N_TMB.txt", 0)
                                         ElseIf CmdLine.Contains(" -z") Then
                                             Conversione_File(i, tmb_path, btimbrature, Recover_Time)
                                             Conversione_File(i, GNG_File_Mensa, btimbrature, Recover_Time)
@@ -671,7 +671,7 @@ Public Class GONG
 
                         msg_Val = Now.ToString("ddMMyyyyHHmmss")
 
-                        File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\Log\" & "LastMsg.txt", msg_Val)
+                        File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\LOG\" & "LastMsg.txt", msg_Val)
                         Array_TERM(i).LAST_MSG = msg_Val
                         Thread.Sleep(100)
 
@@ -684,7 +684,7 @@ Public Class GONG
                                 Tot_timb = Mid(Read_out, InStrRev(Trim(Read_out), " "))
 
                                 If IsNumeric(Tot_timb) Then
-                                    File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\Log\" & "N_TMB.txt", Val(Tot_timb))
+                                    File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\LOG\" & "N_TMB.txt", Val(Tot_timb))
 
                                     N_Timbrature = Tot_timb
 
@@ -773,7 +773,7 @@ Public Class GONG
 
                             msg_Val = Now.ToString("ddMMyyyyHHmmss")
 
-                            File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\Log\" & "LastMsg.txt", msg_Val)
+                            File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\LOG\" & "LastMsg.txt", msg_Val)
                             Array_TERM(i).LAST_MSG = msg_Val
 
                         End If

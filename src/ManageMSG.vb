@@ -127,7 +127,7 @@ Public Class ManageMSG
                     ' Writes the 14-digit day-month-year-hour-minute-second stamp, replacing the
                     ' previous file content; if the Log folder is missing the exception goes to
                     ' the outer Catch.
-                    IO.File.WriteAllText(Array_TERM(iTerm1).OutputPath & Array_TERM(iTerm1).Folder & "\Log\LastMsg.txt", MessaggioWrite)
+                    IO.File.WriteAllText(Array_TERM(iTerm1).OutputPath & Array_TERM(iTerm1).Folder & "\LOG\LastMsg.txt", MessaggioWrite)
                     Array_TERM(iTerm1).LAST_MSG = MessaggioWrite
                 End If
                 ' The six model names listed here use the command codes 43/44/45; every other
@@ -391,7 +391,7 @@ Public Class ManageMSG
             Dim buffTx() As Byte = ASCIIEncoding.GetBytes(sMessaggio)
             CalcCRC(devType, isAxess, buffTx, iLen, 1)
             ' Sends the frame and collects the reply text until one of Ricezione_Timbrature's stop
-            ' rules fires; for code 42 the reply is reduced to "OK" or "KO".
+            ' rules fires; for codes 42 and 45 the reply is reduced to "OK" or "KO".
             Messaggio_Ricevuto_Da_Arduino = Ricezione_Timbrature(buffTx, networkStream, devType, szDev, isAxess, Tipo_Comando)
 
             Messaggio_Ricevuto = ASCIIEncoding.GetString(Messaggio_Ricevuto_Da_Arduino)
@@ -673,7 +673,7 @@ Public Class ManageMSG
     '-------------------------------------------------------------
     Function Ricezione_Timbrature(ByVal Messaggio_Da_Inviare As Byte(), ByVal NetworkStream As NetworkStream, ByVal szDevType As String, ByVal szAddress As String, ByVal isAxess As Boolean, ByVal tipo_comando As String) As Byte()
         ' Sends a command and keeps reading until the last non-empty line of the collected text
-        ' meets a stop rule, then returns all the bytes, or "OK"/"KO" for code 42.
+        ' meets a stop rule, then returns all the bytes, or "OK"/"KO" for codes 42 and 45.
         Dim N_Char As Integer
         Dim b_Buffer(10024) As Byte
         Dim Msg_Total(0) As Byte
@@ -717,9 +717,9 @@ Public Class ManageMSG
                 If ArrTimb.Count > 1 Then
                     For riga = ArrTimb.Count - 1 To 0 Step -1
                         If ArrTimb(riga).Length > 0 Then
-                            ' For code 42 the result is binary: CheckAnswer returning 0 gives
-                            ' "OK", and anything else gives "KO".
-                            If tipo_comando = "42" Then
+                            ' For the commit codes 42 and 45 the result is binary: CheckAnswer
+                            ' returning 0 gives "OK", and anything else gives "KO".
+                            If tipo_comando = "42" Or tipo_comando = "45" Then
                                 WriteToEventLog("42 - Messaggio Ricevuto: " & ArrTimb(riga) & " RISP " & CheckAnswer(szDevType, isAxess, ArrTimb(riga) & vbCr, ArrTimb(riga).Length + 1), 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
                                 If CheckAnswer(szDevType, isAxess, ArrTimb(riga) & vbCr, ArrTimb(riga).Length + 1) = 0 Then
                                     Return System.Text.ASCIIEncoding.ASCII.GetBytes("OK")

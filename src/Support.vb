@@ -41,7 +41,8 @@ Public Class Support
     ' declaration of Win32 Apis to manage inifiles
 
 
-    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (ByVal lpApplicationName As String, ByVal lpKeyName As String, ByVal lpString As String, ByVal lpFileName As String) As Integer
+    ' The parameters are only read, so they go as plain ANSI strings, where Nothing passes as a null pointer.
+    Declare Function WritePrivateProfileString Lib "kernel32" Alias "WritePrivateProfileStringA" (<MarshalAs(UnmanagedType.LPStr)> ByVal lpApplicationName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpKeyName As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpString As String, <MarshalAs(UnmanagedType.LPStr)> ByVal lpFileName As String) As Integer
     ''' <summary>
     ''' Declared with the ANSI "A" entry point. The call fills the String passed as lpReturnedString
     ''' in place and returns the number of characters copied, which GetINIString uses to cut the
@@ -485,8 +486,8 @@ Public Class Support
                     ' it and rewrites N_TMB.txt after every record.
                     If Array_TERM(i).N_Timb > 0 Then
                         Array_TERM(i).N_Timb = 0
-                        If File.Exists(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\Log\N_TMB.txt") Then
-                            File.Delete(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\Log\N_TMB.txt")
+                        If File.Exists(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\LOG\N_TMB.txt") Then
+                            File.Delete(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\LOG\N_TMB.txt")
                         End If
                     End If
                 End If
@@ -719,7 +720,7 @@ Public Class Support
             ' Counts records handled since the last daily cleanup and saves the count after every
             ' record to Log\N_TMB.txt in the terminal folder.
             Array_TERM(xz).N_Timb += 1
-            File.WriteAllText(Array_TERM(xz).OutputPath & Array_TERM(xz).Folder & "\Log\N_TMB.txt", Array_TERM(xz).N_Timb)
+            File.WriteAllText(Array_TERM(xz).OutputPath & Array_TERM(xz).Folder & "\LOG\N_TMB.txt", Array_TERM(xz).N_Timb)
             ' ii from 0 to 5 picks the key suffix: "" for the base keys, then "1" to "5". The same
             ' suffix applies to TMB_NAME, ALLTMB_NAME and FMT_NAME.
             For ii = 0 To 5
@@ -1673,7 +1674,7 @@ Public Class Support
             System.IO.Directory.CreateDirectory(strFolder & "LOG\")
         End If
         ' LastMsg.txt starts with the same ddMMyyyyHHmmss timestamp as LAST_MSG in memory.
-        File.WriteAllText(Array_TERM(NumTerm).OutputPath & Array_TERM(NumTerm).Folder & "\Log\LastMsg.txt", newDate)
+        File.WriteAllText(Array_TERM(NumTerm).OutputPath & Array_TERM(NumTerm).Folder & "\LOG\LastMsg.txt", newDate)
         Return NumTerm
     End Function
 
@@ -1799,6 +1800,7 @@ Public Class Support
             'readout data from web response
             Dim myStreamReader As New StreamReader(myResponseStream)
             replyFromServer = myStreamReader.ReadToEnd()
+            webResponse.Close()
             If SSL_DISABLED = "Y" Then
                 ServicePointManager.ServerCertificateValidationCallback = Nothing
             End If
