@@ -22,7 +22,7 @@ Friend Class Cartella
         FMT_NAME = "FMT_OUTPUT_TMB"
         TMB_NAME = "TMB"
         ALLTMB_NAME = "ALLTMB"
-        For Each Nome As String In {"porta.txt", "port.txt", "cmdgong.prm", "Install.txt", "INTMEN.RET", "cmdgong.log", "Log.txt", "bckZGATE.zip"}
+        For Each Nome As String In {"porta.txt", "port.txt", "cmdgong.prm", "INTMEN.RET", "cmdgong.log", "Log.txt", "Log_GONG.txt", "Log_ELINK.txt", "bckZGATE.zip"}
             File.Delete(Path.Combine(Programma, Nome))
         Next
         If Directory.Exists(Uscita) Then Directory.Delete(Uscita, True)
