@@ -12,6 +12,7 @@ Partial Public Class ZGATE
     ''' </summary>
     Private Sub StartConnection()
         Dim strPath As String = Path.GetDirectoryName(AppDomain.CurrentDomain.BaseDirectory)
+        listener = New HttpListener
         Try
             ' Slot 0 is never a terminal; each INI section whose header holds ":" gets a slot.
             ReDim Array_TERM(0)
@@ -69,7 +70,6 @@ Partial Public Class ZGATE
                 WriteToEventLog("Start Tcp Listening on port " & TCP_PORT, 0, strPath & "\Log_ELINK.txt")
             End If
 
-            listener = New HttpListener
             If File.Exists(strPath & "\port.txt") Then
                 listener.Prefixes.Add("http://*:" & File.ReadAllText(strPath & "\port.txt").Trim & "/")
                 listener.Start()
