@@ -21,8 +21,8 @@ Public Class CheckEmail
     End Sub
 
     ''' <summary>
-    ''' Loops while the terminal's Thread flag is True. Disabling e-mail clears that flag, so the
-    ''' loop ends at the next check, after the current pass has finished.
+    ''' Loops while the terminal's Thread flag is True. Disabling e-mail clears that flag and ends
+    ''' the loop at once, and so does a missing or non-numeric KEEP_ALIVE_INTERVAL, which is logged.
     ''' </summary>
     Sub a()
         Do While Array_TERM(index).Thread
@@ -30,11 +30,17 @@ Public Class CheckEmail
             If RicercaParametriINI(Array_TERM(index).Mac_Address, "EMAIL_ENABLED", Array_TERM(index).Group) <> "Y" Then
                 Array_TERM(index).Thread = False
                 Array_TERM(index).Email = "N"
+                Exit Do
             End If
 
             ' KEEP_ALIVE_INTERVAL is in seconds and is converted implicitly from the configuration
             ' string; for example, 30 becomes 30000 ms.
-            Thread.Sleep(RicercaParametriINI(Array_TERM(index).Mac_Address, "KEEP_ALIVE_INTERVAL", Array_TERM(index).Group) * 1000)
+            Try
+                Thread.Sleep(RicercaParametriINI(Array_TERM(index).Mac_Address, "KEEP_ALIVE_INTERVAL", Array_TERM(index).Group) * 1000)
+            Catch ex As Exception
+                WriteToEventLog("INVIO EMAIL - KEEP_ALIVE_INTERVAL - " & ex.Message, 0, "MyLog")
+                Exit Do
+            End Try
 
             Dim destinatari As String = RicercaParametriINI(Array_TERM(index).Mac_Address, "EMAIL_TO", Array_TERM(index).Group)
             Dim mittente As String = RicercaParametriINI(Array_TERM(index).Mac_Address, "EMAIL_FROM", Array_TERM(index).Group)
@@ -64,32 +70,31 @@ Public Class CheckEmail
                             Array_TERM(index).Email = "N"
                         End If
                     Else
-                        ' The offline mail is sent once, and "S" suppresses repeats until the
-                        ' terminal reports again.
+                        ' The offline mail is sent once, and "S", set once it has gone, suppresses
+                        ' repeats until the terminal reports again.
                         If Array_TERM(index).Email = "N" Or Array_TERM(index).Email = "" Then
                             Dim oggetto As String = RicercaParametriINI(Array_TERM(index).Mac_Address, "EMAIL_KO_SUBJECT", Array_TERM(index).Group)
                             Dim testo As String = RicercaParametriINI(Array_TERM(index).Mac_Address, "EMAIL_KO_TEXT", Array_TERM(index).Group)
-                            SpedisciEmail(mittente, destinatari, oggetto, testo)
-                            Array_TERM(index).Email = "S"
+                            If SpedisciEmail(mittente, destinatari, oggetto, testo) Then Array_TERM(index).Email = "S"
                         End If
                     End If
                 End If
             Catch ex As Exception
-                ' Any failure, such as a non-numeric interval, is logged and the loop carries on
-                ' with the next pass.
+                ' Any failure, such as a non-numeric offline window, is logged and the loop carries
+                ' on with the next pass.
                 WriteToEventLog("INVIO EMAIL - " & ex.Message, 0, "MyLog")
             End Try
         Loop
     End Sub
 
     ''' <summary>
-    ''' Returns False after logging any exception. a ignores the result, so the Email flag changes
-    ''' even when sending failed.
+    ''' Returns False after logging any exception; a then leaves the flag of an offline mail as it
+    ''' is, so that mail is tried again at the next pass.
     ''' </summary>
     Function SpedisciEmail(ByVal mittente As String, ByVal destinatario As String, ByVal oggetto As String, ByVal testo As String) As Boolean
         Try
 
-            Dim smtp As New System.Net.Mail.SmtpClient
+            Using smtp As New System.Net.Mail.SmtpClient
 
             Dim Cred As System.Net.NetworkCredential
             Dim PWD As String
@@ -133,6 +138,7 @@ Public Class CheckEmail
             WriteToEventLog("INVIO EMAIL - EMAIL INVIATA A: " & destinatario & " OGGETTO: " & oggetto, 1, "MyLog")
 
             Return True
+            End Using
         Catch ex As Exception
             WriteToEventLog("INVIO EMAIL - " & ex.Message, 0, "MyLog")
             Return False

@@ -5,7 +5,8 @@ Imports System.Text
 ''' user record, both keyed by the 10-character ID from Assegna_ID. Converti_File_Anagrafiche_CMD
 ''' writes both records as RM commands into one file. Converti_File_Anagrafiche_FILE writes them as
 ''' bare lines to File_Cards and File_Users, and sends only the setup commands to output. Both
-''' methods read the whole input, delete it, and append only after every line has been processed.
+''' methods read the whole input, append only after every line has been processed, and only then
+''' delete the input, so a run that fails leaves it for the next one.
 ''' </summary>
 Friend Class Converti_Ana
     Dim Input As String
@@ -113,12 +114,6 @@ Friend Class Converti_Ana
             Dim Righe_In() As String = System.IO.File.ReadAllLines(Input)
             Dim Righe_Out, output1, output2 As String
 
-            ' The lines are already in memory, so the input is copied to CopyPath (only when that
-            ' folder exists) and then removed. A run therefore consumes its input even if it fails
-            ' later.
-            If Directory.Exists(Path.GetDirectoryName(CopyPath)) Then File.Copy(Input, CopyPath, True)
-            If File.Exists(Input) Then File.Delete(Input)
-
             output1 = ""    'dato compatto
             output2 = ""
             Righe_Out = ""
@@ -135,9 +130,9 @@ Friend Class Converti_Ana
                 If Righe_In(n).Contains(",") Then   'SE TROVO LA VIRGOLA INTERPRETO IL FILE COME Z-ANAG VECCHIO TIPO 1
                     dati = Righe_In(n).Split(",")
                     For cnt = 0 To dati.Count - 1
-                        ' Long comma lines go through the terminal filter on field 5; shorter ones
-                        ' take the Else branch and are always accepted.
-                        If dati.Count >= 5 Then
+                        ' Comma lines that have a field 5 go through the terminal filter on it;
+                        ' shorter ones take the Else branch and are always accepted.
+                        If dati.Count > 5 Then
                             ' A line is accepted when field 5 starts with "00" (meant for every
                             ' terminal) or with this terminal's two-digit number. For example,
                             ' terminal 7 accepts "07..." and "00..."; any other prefix gives no
@@ -294,10 +289,15 @@ Friend Class Converti_Ana
                 System.IO.File.AppendAllText(output, Righe_Out, Encoding.Default)
             End If
 
+            ' Once the records are written, the input is copied to CopyPath (only when that folder
+            ' exists) and then removed.
+            If Directory.Exists(Path.GetDirectoryName(CopyPath)) Then File.Copy(Input, CopyPath, True)
+            If File.Exists(Input) Then File.Delete(Input)
+
         Catch
             ' Any error, even one caused by a single bad line, abandons the whole run. Because
-            ' writing happens only after the loop, nothing from this run is appended; only the
-            ' description goes to Support.WriteToEventLog.
+            ' writing happens only after the loop, nothing from this run is appended, and the
+            ' input stays for the next run; only the description goes to Support.WriteToEventLog.
             Support.WriteToEventLog(Err.Description, 0, "MyLog")
         End Try
     End Sub
@@ -315,9 +315,6 @@ Friend Class Converti_Ana
             Dim Righe_In() As String = System.IO.File.ReadAllLines(Input)
             Dim Righe_Out, Righe_Utenti, output1, output2 As String
 
-            If Directory.Exists(Path.GetDirectoryName(CopyPath)) Then File.Copy(Input, CopyPath, True)
-            If File.Exists(Input) Then File.Delete(Input)
-
             output1 = ""    'dato compatto
             output2 = ""
             Righe_Out = ""
@@ -333,7 +330,7 @@ Friend Class Converti_Ana
                 If Righe_In(n).Contains(",") Then   'SE TROVO LA VIRGOLA INTERPRETO IL FILE COME Z-ANAG VECCHIO TIPO 1
                     dati = Righe_In(n).Split(",")
                     For cnt = 0 To dati.Count - 1
-                        If dati.Count >= 5 Then
+                        If dati.Count > 5 Then
                             If Left(dati(5), 2) = "00" Or Right("00" & n_term, 2) = Left(dati(5), 2) Then
                                 If cnt = 2 Then
                                     i = Assegna_ID(dati(cnt))
@@ -461,6 +458,9 @@ Friend Class Converti_Ana
                 End If
                 System.IO.File.AppendAllText(output, Righe_Out, Encoding.Default)
             End If
+
+            If Directory.Exists(Path.GetDirectoryName(CopyPath)) Then File.Copy(Input, CopyPath, True)
+            If File.Exists(Input) Then File.Delete(Input)
 
         Catch
             Support.WriteToEventLog(Err.Description, 0, "MyLog")

@@ -15,7 +15,7 @@ Partial Public Class E_Link
         Try
             Do Until False
                 If Stop_Elink Then Exit Do
-                Dim Client As New TcpClient
+                Dim Client As TcpClient
                 Client = Listener.AcceptTcpClient()
 
                 Client.Client.DontFragment = False

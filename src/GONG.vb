@@ -155,6 +155,8 @@ Public Class GONG
             Catch ex As Exception
 
                 WriteToEventLog("LETTURA CMDGONG.PRM - " & ex.Message, 0, System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_GONG.txt")
+                ' The file is read again after a pause, not at once.
+                Thread.Sleep(1000)
 
             End Try
 
@@ -186,7 +188,7 @@ Public Class GONG
 
         End If
 
-        indice = Lista_Orari.Split(",")
+        indice = Lista_Orari.Replace(" ", "").Split(",")
 
         For i = 0 To indice.Count - 1
 
@@ -216,7 +218,7 @@ Public Class GONG
 
                         str_intervallo = Mid(indice(i), InStr(indice(i), "/") + 1)
 
-                        If IsNumeric(str_intervallo) Then
+                        If IsNumeric(str_intervallo) AndAlso Val(str_intervallo) > 0 Then
 
                             x_Intervallo = Val(str_intervallo)
 
@@ -304,6 +306,8 @@ Public Class GONG
                     GNG_ELINK = w_startPath & "cmdg32.exe"
 
                     For i = 0 To Array_TERM.Count - 1
+                        ' An error on one terminal is logged and the others are still served.
+                        Try
 
                         If (Array_TERM(i).Tipo = "G" Or Array_TERM(i).Tipo = "E") And Array_TERM(i).Mac_Address.Trim() <> "" Then
 
@@ -614,6 +618,10 @@ Public Class GONG
 
                         Array_TERM(i).GNG_LASTRUN = Date.Now
 
+                        Catch ex As Exception
+                            WriteToEventLog("INVIA RICEVI GONG - " & Array_TERM(i).Mac_Address & " - " & ex.Message, 0, System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_GONG.txt")
+                        End Try
+
                     Next
 
                 End If
@@ -633,13 +641,13 @@ Public Class GONG
                     Esito = False
                 End If
 
-                Thread.Sleep(60000)
-
             Catch ex As Exception
 
                 WriteToEventLog("INVIA RICEVI GONG - " & ex.Message, 0, System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_GONG.txt")
 
             End Try
+
+            Thread.Sleep(60000)
 
         End While
 
@@ -893,8 +901,11 @@ Public Class GONG
         Next
 
         File.WriteAllLines(Nome_file_Out, file_elink)
-        File.Delete(Nome_file_In)
-        File.Delete(Nome_file_In2)
+        ' The files read are deleted only when everything before went through.
+        If Err.Number = 0 Then
+            File.Delete(Nome_file_In)
+            File.Delete(Nome_file_In2)
+        End If
 
     End Sub
 
@@ -912,7 +923,7 @@ Public Class GONG
 
         File.WriteAllLines(Nome_file_out, file_elink)
 
-        File.Delete(Nome_file_In)
+        If Err.Number = 0 Then File.Delete(Nome_file_In)
 
     End Sub
 
@@ -955,7 +966,7 @@ Public Class GONG
 
         File.WriteAllLines(Nome_file_Out, file_elink)
 
-        File.Delete(Nome_file_In)
+        If Err.Number = 0 Then File.Delete(Nome_file_In)
 
     End Sub
 

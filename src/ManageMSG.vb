@@ -49,9 +49,8 @@ Public Class ManageMSG
         bAxess = False
         ' Stays True for the whole session and is cleared only by disconnetti.
         Pending = True                                                         '  Flag che indica che c'è una richiesta pending
-        ' Every normal path ends in Exit While after disconnetti, so the loop repeats only after
-        ' an exception is caught and logged, and then it reads a fresh message from the same
-        ' socket.
+        ' Every path, an exception included, ends in Exit While after disconnetti, so the loop
+        ' body runs once.
         While True
             Try
                 Dim Comando_Inizio_Trasferimento As String
@@ -263,7 +262,8 @@ Public Class ManageMSG
                             Info_timbrature = Ricevi_Timbrature(Msg_letto_Save, bAxess, szAddress, iDev, iTrnFin, iTrnIni, networkStream, Comando_Fine_Trasferimento)
                             Dim iTrnFin_Prec As Integer = iTrnFin
                             ' A reply under 9 characters, including the empty string returned on
-                            ' error, ends the download even when the count is short.
+                            ' error, or one that holds no new record, ends the download even when
+                            ' the count is short.
                             If Len(Info_timbrature) >= 9 Then
                                 n_Timb = 0
                                 iTrnFin = Salva_Timbrature(Info_timbrature, szAddress, iTerm1, iTrnFin, ArrTimb, n_Timb)
@@ -271,6 +271,8 @@ Public Class ManageMSG
                                 n_timb_Tot_Ric = n_timb_Tot_Ric + n_timb_Inviate
 
                                 WriteToEventLog("Nel Loop - Timbrature Dichiarate: " & n_Timb_Dich & " Timbrature Ricevute: " & n_timb_Inviate & " di cui totali " & n_timb_Tot_Ric, 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
+                                ' A reply with no new record would only be asked for again.
+                                If n_timb_Inviate = 0 Then Exit While
                             Else
                                 WriteToEventLog("Esco dal Loop2 " & Info_timbrature, 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
                                 Exit While
@@ -337,8 +339,11 @@ Public Class ManageMSG
                 disconnetti(networkStream, cSocket)
                 Exit While
             Catch ex As Exception
-                ' Logs the exception; the outer loop then runs again on the same socket.
+                ' Logs the exception and ends the session, so the terminal is not left waiting on
+                ' an open socket.
                 WriteToEventLog("Listener TCP - Manage Message " & ex.ToString(), 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
+                disconnetti(Nothing, cSocket)
+                Exit While
             End Try
         End While
     End Sub
@@ -623,6 +628,7 @@ Public Class ManageMSG
         ' reads. Either way it returns every byte gathered in one burst.
         Dim b_Buffer(10024) As Byte
         Dim Msg_Total(0) As Byte
+        Dim Letture As Integer = 0
 
         Try
             If (b_Invia_Ricevi = True) Then
@@ -641,18 +647,17 @@ Public Class ManageMSG
                 System.Threading.Thread.Sleep(100)
 
                 bytesread = NetworkStream.Read(b_Buffer, 0, b_Buffer.Length)
+                Letture += 1
                 ' The one-byte starting array counts as empty, so the first chunk replaces it
                 ' instead of being appended after its zero byte.
-                If Msg_Total.Length = 1 Then
+                If Letture = 1 Then
                     pos_start = 0
                 Else
                     pos_start = Msg_Total.Length
                 End If
-                ' Trims the chunk to the bytes actually read, then grows the total and copies the
-                ' chunk to its end.
-                Array.Resize(b_Buffer, bytesread)
-                Array.Resize(Msg_Total, pos_start + b_Buffer.Length)
-                b_Buffer.CopyTo(Msg_Total, pos_start)
+                ' Grows the total by the bytes actually read and copies the chunk to its end.
+                Array.Resize(Msg_Total, pos_start + bytesread)
+                Array.Copy(b_Buffer, 0, Msg_Total, pos_start, bytesread)
                 System.Threading.Thread.Sleep(100)
                 WriteToEventLog("Messaggio Ricevutotest: " & System.Text.ASCIIEncoding.ASCII.GetString(Msg_Total), 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
             Loop While NetworkStream.DataAvailable
@@ -697,16 +702,18 @@ Public Class ManageMSG
                 System.Threading.Thread.Sleep(100)
 
                 bytesread = NetworkStream.Read(b_Buffer, 0, b_Buffer.Length)
+                ' The terminal closed the connection: nothing more will come.
+                If bytesread = 0 Then Exit Do
                 N_Char = N_Char + 1
                 Dim pos_start As Integer
-                If Msg_Total.Length = 1 Then
+                ' Only the first chunk replaces the one-byte starting array.
+                If N_Char = 2 Then
                     pos_start = 0
                 Else
                     pos_start = Msg_Total.Length
                 End If
-                Array.Resize(b_Buffer, bytesread)
-                Array.Resize(Msg_Total, pos_start + b_Buffer.Length)
-                b_Buffer.CopyTo(Msg_Total, pos_start)
+                Array.Resize(Msg_Total, pos_start + bytesread)
+                Array.Copy(b_Buffer, 0, Msg_Total, pos_start, bytesread)
                 Dim msg_ricevuto As String
                 msg_ricevuto = System.Text.ASCIIEncoding.ASCII.GetString(Msg_Total)
                 WriteToEventLog("Messaggio_Ricevuto: " & msg_ricevuto, 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")

@@ -56,6 +56,7 @@ Public Class Support
     ''' </summary>
     Public Shared Function WriteINIString(ByVal Sezione As String, ByVal Key As String, ByVal Valore As String, Optional ByVal NomeFileINI As String = "") As String
         Dim iRiturn As String = "0"
+        Dim Tentativi As Integer = 0
         ' An empty file name selects the service's own INI. GetDirectoryName drops the trailing
         ' separator of BaseDirectory, which is why "\" is added back explicitly.
         If NomeFileINI = "" Then
@@ -64,10 +65,12 @@ Public Class Support
             NomeFileINI = strPath & "\" & APP_NAME & ".ini"
         End If
 
-        ' The write is repeated until the API returns non-zero, so the method returns only after a
-        ' write the API reports as successful.
-        While iRiturn = "0"
+        ' The write is repeated, 100 ms apart, until the API returns non-zero; after ten failed tries
+        ' the method gives up and returns "0".
+        While iRiturn = "0" And Tentativi < 10
+            If Tentativi > 0 Then System.Threading.Thread.Sleep(100)
             iRiturn = WritePrivateProfileString(Sezione, Key, Valore, NomeFileINI)
+            Tentativi += 1
         End While
 
         GC.Collect()
@@ -532,8 +535,8 @@ Public Class Support
     End Sub
 
     ''' <summary>
-    ''' Errors while adding are logged under the ini-backup message and increase Num_Retry_Back,
-    ''' even when the caller is the SENT archive. They are not rethrown to the caller.
+    ''' Errors while adding are logged under the ini-backup message and thrown on to the caller,
+    ''' which then keeps the file it meant to archive.
     ''' </summary>
     Private Shared Sub AddFileList(ByVal files As String, ByVal pathLevels As Integer)
         Dim mesg As String = ""
@@ -545,7 +548,7 @@ Public Class Support
         End Try
         If mesg.Length > 0 Then
             WriteToEventLog("Error backup file .ini - AddFileList - " & mesg, 0)
-            Num_Retry_Back += 1
+            Throw New IOException(mesg.Trim())
         End If
     End Sub
 
@@ -693,7 +696,7 @@ Public Class Support
                         Dim x1 As String = RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ii = 0, "", CStr(ii)), Current_GROUP)
                         If x1 <> "" Then
                             If System.IO.Path.GetDirectoryName(x1) <> "" Then
-                                If PathDest = System.IO.Path.GetDirectoryName(x1) Then
+                                If System.IO.Path.GetDirectoryName(PathDest) = System.IO.Path.GetDirectoryName(x1) Then
                                     WritePathDest = False
                                     Exit For
                                 End If
@@ -735,7 +738,9 @@ Public Class Support
                     ' Accessi and portal steps at ii = 5.
                     tmb_conv = ConvertiFile(transaction, IIf(ii = 0, "", CStr(ii)), Current_MAC, Current_GROUP, xz, , , FileDest_ini)
                     FileDest = ""
-                    If System.IO.Path.GetDirectoryName(Current_TMB_File) <> "" Then
+                    ' A format with only the companion key has no main file.
+                    If Current_TMB_File = "" Then
+                    ElseIf System.IO.Path.GetDirectoryName(Current_TMB_File) <> "" Then
                         ' Any lock marker diverts the record to a ".$$$" file beside the target.
                         ' The markers are Lock.lck in the terminal folder or next to the target,
                         ' and TMB.LOK in the terminal folder.
@@ -898,11 +903,12 @@ Public Class Support
     ''' <summary>
     ''' Appends TMB_CONV as one ASCII line to each non-empty target; an empty record, or two empty
     ''' targets, writes nothing. Three attempts are made in all, after which the record is dropped
-    ''' without an error.
+    ''' without an error; a target already written is not written again.
     ''' </summary>
     Public Shared Sub Scrivi_File(ByVal sFileToWrite As String, ByVal sFileAccToWrite As String, ByVal TMB_CONV As String, ByVal hide As Boolean)
         Dim iErr As Integer = 1
         Dim FileOk As Boolean = False
+        Dim Principale_Scritto As Boolean = False
         If TMB_CONV.Trim = "" Then
         Else
             If sFileToWrite.Trim = "" And sFileAccToWrite.Trim = "" Then
@@ -912,11 +918,12 @@ Public Class Support
             ' failure, when iErr reaches 4.
             Do While FileOk = False
                 Try
-                    If sFileToWrite <> "" Then
+                    If sFileToWrite <> "" And Not Principale_Scritto Then
                         Using sw As New StreamWriter(sFileToWrite, True, System.Text.Encoding.ASCII)
                             sw.WriteLine(TMB_CONV)
                             sw.Close()
                             FileOk = True
+                            Principale_Scritto = True
                         End Using
                     End If
                     If sFileAccToWrite <> "" Then
@@ -1183,7 +1190,7 @@ Public Class Support
                                                     End If
                                                     If Verso = "G" Then
                                                         Array_TERM(xz).Gate_Status = "L"
-                                                    Else
+                                                    ElseIf Verso <> "H" Then
                                                         Array_TERM(xz).Gate_Status = ""
                                                     End If
 
@@ -1192,7 +1199,7 @@ Public Class Support
                                                     End If
                                                     If Verso = "H" Then
                                                         Array_TERM(xz).Gate_Status = "K"
-                                                    Else
+                                                    ElseIf Verso <> "G" Then
                                                         Array_TERM(xz).Gate_Status = ""
                                                     End If
                                                 End If
@@ -1695,11 +1702,14 @@ Public Class Support
             Return
         End If
         ' On Error Resume Next skips every failing statement and carries on with the next one, so
-        ' a missing folder or an unwritable target does not stop the rest.
+        ' a missing folder or an unwritable target does not stop the rest. A source file is
+        ' deleted only when no write into an existing terminal folder failed.
         On Error Resume Next
+        Dim Scrittura_Fallita As Boolean
         DirectoryToRead = New DirectoryInfo(TermAllPath & "ALL\")
         filesToCopy = DirectoryToRead.GetFiles("*.*")
         For Each fiCurrentFile In filesToCopy
+            Scrittura_Fallita = False
 
             For i = 1 To Array_TERM.Count - 1
                 ' COMMAND.CMD and RELAY.CMD, matched without regard to case, are appended to the
@@ -1710,8 +1720,10 @@ Public Class Support
                 Else
                     File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\" & Path.GetFileName(fiCurrentFile.FullName), File.ReadAllText(fiCurrentFile.FullName))
                 End If
+                If Err.Number <> 0 And Not TypeOf Err.GetException() Is DirectoryNotFoundException Then Scrittura_Fallita = True
+                Err.Clear()
             Next
-            fiCurrentFile.Delete()
+            If Not Scrittura_Fallita Then fiCurrentFile.Delete()
         Next
 
         DirectoryToRead = New DirectoryInfo(TermAllPath & current_group & "\")
@@ -1725,6 +1737,7 @@ Public Class Support
                 Path.GetFileName(fiCurrentFile.FullName) <> "Lock.$$$" And _
                 Path.GetFileName(fiCurrentFile.FullName) <> "keep_alive.cmd" And _
                 Path.GetFileName(fiCurrentFile.FullName) <> "keep_alive.lck" Then
+                Scrittura_Fallita = False
                 For i = 1 To Array_TERM.Count - 1
                     If Array_TERM(i).Group = current_group Then
                         If UCase(Path.GetFileName(fiCurrentFile.FullName)) = "COMMAND.CMD" Or UCase(Path.GetFileName(fiCurrentFile.FullName)) = "RELAY.CMD" Then
@@ -1732,9 +1745,11 @@ Public Class Support
                         Else
                             File.WriteAllText(Array_TERM(i).OutputPath & Array_TERM(i).Folder & "\" & Path.GetFileName(fiCurrentFile.FullName), File.ReadAllText(fiCurrentFile.FullName))
                         End If
+                        If Err.Number <> 0 And Not TypeOf Err.GetException() Is DirectoryNotFoundException Then Scrittura_Fallita = True
+                        Err.Clear()
                     End If
                 Next
-                fiCurrentFile.Delete()
+                If Not Scrittura_Fallita Then fiCurrentFile.Delete()
             End If
         Next
     End Sub

@@ -37,6 +37,7 @@ Partial Class Worker
                 response = context.Response
                 response.ContentType = "text/plain"
                 response.StatusCode = HttpStatusCode.NotFound
+                response.Close()
 
                 WriteToEventLog("Not Found", 1, "MyLog")
 
@@ -138,6 +139,8 @@ Partial Class Worker
 
         Catch ex As Exception
             WriteToEventLog("Error: " + ex.Message & " - " & ZGATE.Array_TERM(xz).Mac_Address, 0, "MyLog")
+            ' The client is not left waiting for a reply that will not come.
+            context.Response.Abort()
         End Try
 
     End Sub
@@ -169,6 +172,7 @@ Partial Class Worker
         For i As Integer = 0 To (s.Count() - 1)
 
             If (Left(s(i), 1) <> "#") And (Trim(s(i)) <> "") Then
+                temp = ""
                 If TERM_MODEL = "T-CONF" Then
 
                     If s(i).Contains(" ") Then
@@ -226,7 +230,7 @@ Partial Class Worker
 
                     End If
                 End If
-                If Right(Replace(temp, ",", ""), 8) <> "00000000" Then
+                If temp <> "" And Right(Replace(temp, ",", ""), 8) <> "00000000" Then
                     Righe &= temp & vbCrLf
                 End If
             End If
@@ -272,6 +276,7 @@ Partial Class Worker
 
         Dim DirLocale As New DirectoryInfo(Cartella_Condivisa)
         For Each File_Locale As FileInfo In DirLocale.GetFiles
+            Dim Scrittura_Fallita As Boolean = False
             ' utenti
             For y As Integer = 1 To Array_TERM.Count - 1
                 If Cartella_Condivisa = RicercaParametriINI(Array_TERM(y).Mac_Address, "SHARED_PATH", Array_TERM(y).Group) And _
@@ -289,14 +294,19 @@ Partial Class Worker
                         File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\" & Causali_E130, File.ReadAllText(File_Locale.FullName))
                     End If
                 End If
+                ' A terminal whose folder does not exist yet is passed over; any other failed write
+                ' keeps the shared file for the next keepalive.
+                If Err.Number <> 0 And Not TypeOf Err.GetException() Is DirectoryNotFoundException Then Scrittura_Fallita = True
+                Err.Clear()
             Next
 
             ' cancello il file
-            If Path.GetFileName(File_Locale.FullName) = Utenti_Condivisi Or _
+            If Not Scrittura_Fallita And (Path.GetFileName(File_Locale.FullName) = Utenti_Condivisi Or _
                      Path.GetFileName(File_Locale.FullName) = Utenti_E130 Or _
                       Path.GetFileName(File_Locale.FullName) = Allarmi_Condivisi Or _
                       Path.GetFileName(File_Locale.FullName) = Allarmi_E130 Or _
-                       Path.GetFileName(File_Locale.FullName) = Causali_Condivisi Then
+                       Path.GetFileName(File_Locale.FullName) = Causali_Condivisi Or _
+                       Path.GetFileName(File_Locale.FullName) = Causali_E130) Then
                 File_Locale.Delete()
             End If
         Next
@@ -462,7 +472,7 @@ Partial Class Worker
             ' risposta da portal: OK|OK|... oppure OK|KO| | (SEMPRE OK|6 numeri)
             wsz_risposta_ValnotiaWS = "<?xml version=""1.0"" encoding=""utf-8""?> "
             wsz_risposta_ValnotiaWS += "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
-            wsz_risposta_ValnotiaWS += "<SOAP-ENV:Body><gaws_ftransonline_Run xmlns=""http://gaws_ftransonline.ws.localhost/"">" + "<m_UserName>" + User_ValnotiaWS + "</m_UserName><m_Password>" + Password_ValnotiaWS + "</m_Password><m_Company>" + Ambiente_ValnotiaWS + "</m_Company><pANMACTER>" + ANMACTER + "</pANMACTER><pIDSYSTEM>" + ID_Receiver + "</pIDSYSTEM><pIDTERM>" + TerminalID + "</pIDTERM><pDATE>" + pDate + "</pDATE><pTIME>" + pTime + "</pTIME><pVERSUS>" + Versus + "</pVERSUS><pTICKET>" + Key + "</pTICKET><pCAUSAL>" + TagType + "</pCAUSAL></gaws_ftransonline_Run>" + "</SOAP-ENV:Body></SOAP-ENV:Envelope>"
+            wsz_risposta_ValnotiaWS += "<SOAP-ENV:Body><gaws_ftransonline_Run xmlns=""http://gaws_ftransonline.ws.localhost/"">" + "<m_UserName>" + SecurityElement.Escape(User_ValnotiaWS) + "</m_UserName><m_Password>" + SecurityElement.Escape(Password_ValnotiaWS) + "</m_Password><m_Company>" + SecurityElement.Escape(Ambiente_ValnotiaWS) + "</m_Company><pANMACTER>" + SecurityElement.Escape(ANMACTER) + "</pANMACTER><pIDSYSTEM>" + SecurityElement.Escape(ID_Receiver) + "</pIDSYSTEM><pIDTERM>" + SecurityElement.Escape(TerminalID) + "</pIDTERM><pDATE>" + SecurityElement.Escape(pDate) + "</pDATE><pTIME>" + SecurityElement.Escape(pTime) + "</pTIME><pVERSUS>" + SecurityElement.Escape(Versus) + "</pVERSUS><pTICKET>" + SecurityElement.Escape(Key) + "</pTICKET><pCAUSAL>" + SecurityElement.Escape(TagType) + "</pCAUSAL></gaws_ftransonline_Run>" + "</SOAP-ENV:Body></SOAP-ENV:Envelope>"
 
             WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & " chiamata WS online: " & transaction, 1, "MyLog")
 

@@ -40,6 +40,8 @@ Friend Class Cartella
     End Sub
 
     Public Sub Ferma()
+        ' OnStop waits for a pending E-Link session; one that never ended has failed its test already.
+        Global.ZGATE.ManageMSG.Pending = False
         OnStop()
         Check_Ini.Stop()
     End Sub

@@ -36,10 +36,13 @@ Public Class ELinkTests
     End Sub
 
     <Fact>
-    Public Sub Opening_frame_with_a_wrong_check_ends_the_session_unsaved()
+    Public Sub Session_ends_unsaved_on_a_wrong_check_or_a_failure()
         Dim Porta As Integer = Cartella.PortaLibera()
-        Dim Servizio As New Cartella()
+        Dim Servizio As New Cartella("[GNG:0008]", "TYPE=E", "FOLDER=EL_08")
         Servizio.Scrivi("porta.txt", Porta.ToString())
+        Directory.CreateDirectory(Cartella.Uscita & "EL_08")
+        Dim Timbrature As String = Path.Combine(Cartella.Programma, "punches.txt")
+        File.WriteAllLines(Timbrature, {"12345,20261217081500,I,1"})
         Servizio.Avvia()
         Try
             Using Client As New TcpClient("127.0.0.1", Porta)
@@ -49,11 +52,83 @@ Public Class ELinkTests
                 Assert.Equal(0, Client.GetStream().Read(New Byte(99) {}, 0, 100))
             End Using
             Assert.DoesNotContain("GNG:0007", Cartella.Ini())
+
+            ' The terminal's folder has no LOG folder for LastMsg.txt.
+            Dim Sessione = Threading.Tasks.Task.Run(Function() ELinkTerminal.Program.Main({"127.0.0.1", Porta.ToString(), "0008", "QuickPlus", Timbrature}))
+            Assert.True(Sessione.Wait(20000))
+            Assert.Single(File.ReadAllLines(Timbrature))
             Assert.Empty(Cartella.Tmb())
         Finally
             Servizio.Ferma()
         End Try
     End Sub
+
+    <Fact>
+    Public Sub Download_stops_when_no_more_records_come_and_a_reply_in_pieces_is_read_whole()
+        Dim Porta As Integer = Cartella.PortaLibera()
+        Dim Servizio As New Cartella()
+        Servizio.Scrivi("porta.txt", Porta.ToString())
+        Servizio.Avvia()
+        Try
+            Using Client As New TcpClient("127.0.0.1", Porta)
+                Client.ReceiveTimeout = 10000
+                Dim Flusso As NetworkStream = Client.GetStream()
+                Invia(Flusso, Frame("0007      QuickPlus"))
+                Assert.Equal("43", Mid(Leggi(Flusso), 5, 2))
+                ' Five records declared, one sent.
+                Dim Secondi As UInteger = CUInt((New Date(2026, 12, 17, 8, 15, 0) - New Date(2000, 1, 1)).TotalSeconds)
+                Invia(Flusso, Frame("4300000005") & Frame("4300000100" & 12345.ToString("X8") & Secondi.ToString("X8") & "0401" & New String("0"c, 12)) & Frame("00"))
+                Assert.Equal("44", Mid(Leggi(Flusso), 5, 2))
+                Invia(Flusso, Frame("00"))
+                Assert.Equal("45", Mid(Leggi(Flusso), 5, 2))
+                Invia(Flusso, Chr(1))
+                Threading.Thread.Sleep(500)
+                Invia(Flusso, Mid(Frame("00"), 2))
+                Assert.Equal(0, Flusso.Read(New Byte(99) {}, 0, 100))
+            End Using
+            Assert.Equal({"0007;0000012345;17/12/2026;08:15:00;I;01"}, Cartella.Tmb())
+
+            ' The terminal hangs up while the service waits for more records.
+            Using Client As New TcpClient("127.0.0.1", Porta)
+                Client.ReceiveTimeout = 10000
+                Dim Flusso As NetworkStream = Client.GetStream()
+                Invia(Flusso, Frame("0007      QuickPlus"))
+                Assert.Equal("43", Mid(Leggi(Flusso), 5, 2))
+                Invia(Flusso, Frame("4300000005") & Frame("00"))
+                Assert.Equal("44", Mid(Leggi(Flusso), 5, 2))
+            End Using
+            Assert.True(Cartella.Attendi(Function() Not Global.ZGATE.ManageMSG.Pending, 30))
+        Finally
+            Servizio.Ferma()
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' A "G" frame of device 07 around Corpo, with its check character.
+    ''' </summary>
+    Private Shared Function Frame(ByVal Corpo As String) As String
+        Dim Dati() As Byte = Text.Encoding.ASCII.GetBytes(Chr(1) & "07" & Chr(2) & Corpo & Chr(3) & " " & vbCr)
+        Global.ZGATE.Protocollo.CalcCRC("G", False, Dati, Dati.Length, 1)
+        Return Text.Encoding.ASCII.GetString(Dati)
+    End Function
+
+    Private Shared Sub Invia(ByVal Flusso As NetworkStream, ByVal Testo As String)
+        Dim Dati() As Byte = Text.Encoding.ASCII.GetBytes(Testo)
+        Flusso.Write(Dati, 0, Dati.Length)
+    End Sub
+
+    ''' <summary>
+    ''' One frame of the service, up to its CR.
+    ''' </summary>
+    Private Shared Function Leggi(ByVal Flusso As NetworkStream) As String
+        Dim Testo As New Text.StringBuilder
+        Do
+            Dim Carattere As Integer = Flusso.ReadByte()
+            If Carattere < 0 Then Return Testo.ToString()
+            Testo.Append(Chr(Carattere))
+            If Carattere = 13 Then Return Testo.ToString()
+        Loop
+    End Function
 
     <Fact>
     Public Sub Check_values_are_written_verified_and_tell_the_family()

@@ -50,6 +50,36 @@ Public Class GongTests
     End Sub
 
     <Fact>
+    Public Sub Scheduled_download_reaches_a_terminal_past_one_that_fails()
+        Dim Bloccata As String = Path.Combine(Cartella.Programma, "bloccata.txt")
+        File.WriteAllText(Bloccata, "")
+        Dim Servizio As New Cartella("[GNG:Terminal01]", "TYPE=G", "TERM_NR=0001", "FOLDER=GNG_TERMINAL_01", "OUTPUT_PATH=" & Bloccata & "/x/",
+                                     "[GNG:Terminal02]", "TYPE=G", "TERM_NR=0002", "FOLDER=GNG_TERMINAL_02", "GNG_DOWNLOAD_TYPE=H",
+                                     "GNG_DOWNLOAD_TIME=08:00-08:30/00, " & Now.AddMinutes(-1).ToString("HH:mm"), "INPUT_CAUS=reasons.txt", "OUTPUT_CAUS=REASONS.OUT")
+        Prepara_cmdg32()
+        Directory.CreateDirectory(Path.Combine(Cartella.Programma, "GONG_02"))
+        File.WriteAllText(Path.Combine(Cartella.Programma, "GONG_02/PUNCHES.TXT"), "00 012345 17/12/26 08:15 I 0001 01 P" & vbCrLf)
+        Dim Terminale As String = Cartella.Uscita & "GNG_TERMINAL_02/"
+        For Each Sotto As String In {"LOG", "SENT", "ERR", "reasons.txt"}
+            Directory.CreateDirectory(Terminale & Sotto)
+        Next
+        File.WriteAllText(Terminale & "REASONS.OUT", "01,FERIE" & vbCrLf)
+
+        Servizio.Avvia()
+        Global.ZGATE.ZGATE.Array_TERM(2).GNG_LASTRUN = Now.AddMinutes(-5)
+        Global.ZGATE.ZGATE.bInviaRicevi_GNG = True
+        Cartella.InSottofondo(AddressOf New Global.ZGATE.GONG(1).InviaRicevi)
+        Try
+            Assert.True(Cartella.Attendi(Function() Cartella.Tmb().Length > 0, 20))
+            Assert.Equal({"0002;0000012345;17/12/2026;08:15:00;I;01"}, Cartella.Tmb())
+            Assert.True(File.Exists(Terminale & "REASONS.OUT"))
+        Finally
+            Global.ZGATE.ZGATE.bInviaRicevi_GNG = False
+            Servizio.Ferma()
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ServiceShell_hands_backslash_paths_over_intact()
         Dim Prova As New Cartella()
         Prepara_cmdg32()

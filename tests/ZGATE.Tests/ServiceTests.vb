@@ -38,12 +38,13 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
-    Public Sub Silent_terminal_gets_its_offline_mail()
+    Public Sub Silent_terminal_gets_its_offline_mail_and_a_missing_interval_is_logged()
         Dim Smtp As New TcpListener(IPAddress.Loopback, 0)
         Smtp.Start()
         Dim Servizio As New Cartella("[00:11:22:33:44:55]", "FOLDER=X1_01", "NAME=Ingresso", "EMAIL_ENABLED=Y", "EMAIL_SMTP=127.0.0.1",
                                      "EMAIL_PORT=" & CType(Smtp.LocalEndpoint, IPEndPoint).Port, "EMAIL_FROM=zgate@localhost", "EMAIL_TO=ops@localhost",
-                                     "KEEP_ALIVE_INTERVAL=1", "OFFLINE_CHECK_INTERVAL=1", "EMAIL_KO_SUBJECT=$name$ offline", "EMAIL_KO_TEXT=Last message $lastmsg$")
+                                     "KEEP_ALIVE_INTERVAL=1", "OFFLINE_CHECK_INTERVAL=1", "EMAIL_KO_SUBJECT=$name$ offline", "EMAIL_KO_TEXT=Last message $lastmsg$",
+                                     "[66:77]", "FOLDER=X1_02", "EMAIL_ENABLED=Y")
         Directory.CreateDirectory(Cartella.Uscita & "X1_01/LOG")
         File.WriteAllText(Cartella.Uscita & "X1_01/LOG/LastMsg.txt", "01012020120000")
         Servizio.Avvia()
@@ -54,6 +55,7 @@ Public Class ServiceTests
             Assert.Contains("Subject: Ingresso offline", Posta)
             Assert.Contains("Last message " & FormatDateTime(Ultimo, DateFormat.ShortDate) & " " & FormatDateTime(Ultimo, DateFormat.ShortTime), Posta)
             Assert.True(Cartella.Attendi(Function() Global.ZGATE.ZGATE.Array_TERM(1).Email = "S", 5))
+            Assert.Contains("INVIO EMAIL - KEEP_ALIVE_INTERVAL", File.ReadAllText(Path.Combine(Cartella.Programma, "Log.txt")))
         Finally
             Servizio.Ferma()
             Smtp.Stop()

@@ -31,6 +31,31 @@ Public Class SupportTests
         Assert.Equal("", GetINIString("TMB", "", "GLOBAL"))
         Assert.DoesNotContain(vbCr & vbCr, Cartella.Ini())
         Assert.Equal(Cartella.Ini().Split(Chr(10)).Length, Cartella.Ini().Split(Chr(13)).Length)
+
+        Dim Scrittura = Threading.Tasks.Task.Run(Function() WriteINIString("GLOBAL", "NAME", "x", Path.Combine(Cartella.Programma, "missing/Z-GATE.ini")))
+        Assert.True(Scrittura.Wait(10000))
+        Assert.Equal("0", Scrittura.Result)
+    End Sub
+
+    <Fact>
+    Public Sub Record_reaches_each_output_once_and_repeated_gate_events_are_dropped()
+        Dim Prova As New Cartella("SHARED_PATH=" & Cartella.Uscita, "[AA:BB]", "FOLDER=T1", "TMB=" & Cartella.Uscita & "TMB.DAT", "ALLTMB=ALL.DAT",
+                                  "ALLTMB1=ALL1.DAT", "FMT_OUTPUT_TMB1=STD", "FMT_OUTPUT_TMB_ACC=STD")
+        Global.ZGATE.ZGATE.Array_TERM = New Global.ZGATE.ZGATE.TERMINALI(1) {}
+        Global.ZGATE.ZGATE.Array_TERM(1).Mac_Address = "AA:BB"
+        Global.ZGATE.ZGATE.Carica_ini_Parametri(Global.ZGATE.ZGATE.Array_TERM(1).Lista_Parametri)
+        Carica_File_Ini()
+        For Each Cartella_Uscita As String In {"T1/LOG", "T1/Accessi", "ALL.DAT"}
+            Directory.CreateDirectory(Cartella.Uscita & Cartella_Uscita)
+        Next
+
+        For Each Codice As String In {"00", "12", "12", "11", "11"}
+            SaveToFile("20261218,083000,1,01,12345," & Codice & ",0,1", "AA:BB", "", 1)
+        Next
+
+        Assert.Equal({"0000;0000012345;18/12/2026;08:30:00;I;01"}, Cartella.Tmb())
+        Assert.Equal(Cartella.Tmb(), File.ReadAllLines(Cartella.Uscita & "ALL1.DAT"))
+        Assert.Equal({"I", "G", "H"}, File.ReadAllLines(Cartella.Uscita & "T1/Accessi/accessi.dat").Select(Function(Riga) Riga.Split(";"c)(4)))
     End Sub
 
     <Fact>
@@ -41,6 +66,15 @@ Public Class SupportTests
         Global.ZGATE.ZGATE.DATA_BACK = ""
         Global.ZGATE.ZGATE.Num_Retry_Back = 0
 
+        Prova.Scrivi("bckZGATE.zip", "not a zip")
+        Verifica_Backup_ini()
+        Assert.Equal("", GetINIString("DATA_BACK", "", "GLOBAL"))
+        Assert.Equal(1, Global.ZGATE.ZGATE.Num_Retry_Back)
+
+        File.Delete(Path.Combine(Cartella.Programma, "bckZGATE.zip"))
+        For Each Copia As String In Directory.GetFiles(Cartella.Programma, "Z-GATE.ini2*")
+            File.Delete(Copia)
+        Next
         Verifica_Backup_ini()
 
         Using Archivio As ZipArchive = ZipFile.OpenRead(Path.Combine(Cartella.Programma, "bckZGATE.zip"))
