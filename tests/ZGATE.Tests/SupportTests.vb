@@ -45,6 +45,7 @@ Public Class SupportTests
         Global.ZGATE.ZGATE.Array_TERM(1).Mac_Address = "AA:BB"
         Global.ZGATE.ZGATE.Carica_ini_Parametri(Global.ZGATE.ZGATE.Array_TERM(1).Lista_Parametri)
         Carica_File_Ini()
+        Global.ZGATE.ZGATE.xFile = File.ReadAllLines(Path.Combine(Cartella.Programma, "format.dat"))
         For Each Cartella_Uscita As String In {"T1/LOG", "T1/Accessi", "ALL.DAT"}
             Directory.CreateDirectory(Cartella.Uscita & Cartella_Uscita)
         Next
