@@ -80,6 +80,17 @@ Public Class GongTests
     End Sub
 
     <Fact>
+    Public Sub Missing_parameter_file_is_read_again_after_a_pause()
+        Dim Prova As New Cartella()
+        Global.ZGATE.ZGATE.PRM_Running = True
+        Cartella.InSottofondo(AddressOf New Global.ZGATE.GONG(1).CheckPRM)
+        Threading.Thread.Sleep(2500)
+        Global.ZGATE.ZGATE.PRM_Running = False
+        Dim Letture As Integer = File.ReadAllLines(Path.Combine(Cartella.Programma, "Log_GONG.txt")).Count(Function(Riga) Riga.Contains("LETTURA CMDGONG.PRM"))
+        Assert.InRange(Letture, 1, 5)
+    End Sub
+
+    <Fact>
     Public Sub ServiceShell_hands_backslash_paths_over_intact()
         Dim Prova As New Cartella()
         Prepara_cmdg32()
