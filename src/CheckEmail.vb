@@ -3,12 +3,12 @@ Imports System.Threading
 
 ''' <summary>
 ''' Runs one monitoring loop per terminal, identified by its slot in Array_TERM, and sends an alert
-''' e-mail when the terminal goes offline and another when it comes back. Each pass of a waits for
-''' the keep-alive interval. It then compares the terminal's LAST_MSG timestamp with a cutoff of now
-''' minus the offline window. The Email flag on the terminal records whether an offline alert is
-''' pending ("S") or not ("N" or empty), so each change of state produces only one mail.
-''' SpedisciEmail builds the SMTP client from the terminal's settings, and Elabora_Testo fills the
-''' template placeholders just before sending.
+''' e-mail when the terminal goes offline and another when it comes back. Each pass of
+''' Verifica_Terminale waits for the keep-alive interval. It then compares the terminal's LAST_MSG
+''' timestamp with a cutoff of now minus the offline window. The Email flag on the terminal records
+''' whether an offline alert is pending ("S") or not ("N" or empty), so each change of state
+''' produces only one mail. SpedisciEmail builds the SMTP client from the terminal's settings, and
+''' Elabora_Testo fills the template placeholders just before sending.
 ''' </summary>
 Public Class CheckEmail
     ''' <summary>
@@ -24,7 +24,7 @@ Public Class CheckEmail
     ''' Loops while the terminal's Thread flag is True. Disabling e-mail clears that flag and ends
     ''' the loop at once, and so does a missing or non-numeric KEEP_ALIVE_INTERVAL, which is logged.
     ''' </summary>
-    Sub a()
+    Sub Verifica_Terminale()
         Do While Array_TERM(index).Thread
 
             If RicercaParametriINI(Array_TERM(index).Mac_Address, "EMAIL_ENABLED", Array_TERM(index).Group) <> "Y" Then
@@ -88,8 +88,8 @@ Public Class CheckEmail
     End Sub
 
     ''' <summary>
-    ''' Returns False after logging any exception; a then leaves the flag of an offline mail as it
-    ''' is, so that mail is tried again at the next pass.
+    ''' Returns False after logging any exception; Verifica_Terminale then leaves the flag of an
+    ''' offline mail as it is, so that mail is tried again at the next pass.
     ''' </summary>
     Function SpedisciEmail(ByVal mittente As String, ByVal destinatario As String, ByVal oggetto As String, ByVal testo As String) As Boolean
         Try

@@ -31,7 +31,7 @@ Partial Public Class E_Link
     ''' Serves the client on a thread of its own, so Listening goes on accepting.
     ''' </summary>
     Private Sub startClient(ByVal Client As TcpClient)
-        Dim Sessione As New System.Threading.Thread(AddressOf New ManageMSG(Client, Porta).b)
+        Dim Sessione As New System.Threading.Thread(AddressOf New ManageMSG(Client, Porta).Gestione_Sessione)
         Sessione.IsBackground = True
         Sessione.Start()
     End Sub

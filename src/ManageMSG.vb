@@ -3,15 +3,16 @@ Imports System.Text
 Imports System.IO
 
 ''' <summary>
-''' Serves one terminal connection from the listener: b reads the terminal's opening message and
-''' identifies or registers the terminal, syncs its clock when configured to, downloads the records
-''' in batches, commits them, writes them out, and then closes the socket.
+''' Serves one terminal connection from the listener: Gestione_Sessione reads the terminal's
+''' opening message and identifies or registers the terminal, syncs its clock when configured to,
+''' downloads the records in batches, commits them, writes them out, and then closes the socket.
 ''' </summary>
 Public Class ManageMSG
 
     ''' <summary>
     ''' Shared by every instance, so it describes the listener as a whole and not a single
-    ''' connection: b sets it True when a session starts and disconnetti sets it False.
+    ''' connection: Gestione_Sessione sets it True when a session starts and disconnetti sets it
+    ''' False.
     ''' </summary>
     Public Shared Pending As Boolean
     ''' <summary>
@@ -24,8 +25,8 @@ Public Class ManageMSG
     ' Funzione che gestisce tutte le richieste gestite dal listener
     '-------------------------------------------------------------
     Public Sub New(ByVal cSocket_MNG As TcpClient, ByVal TCP_PORT As String)
-        ' Keeps the accepted client and its port for the single call to b that follows; no I/O
-        ' happens here.
+        ' Keeps the accepted client and its port for the single call to Gestione_Sessione that
+        ' follows; no I/O happens here.
         cSocket = cSocket_MNG
         Porta = TCP_PORT
     End Sub
@@ -34,7 +35,7 @@ Public Class ManageMSG
     ''' continuation commands until the declared count arrives, commit command with up to three
     ''' tries, save to file, disconnect.
     ''' </summary>
-    Public Sub b()
+    Public Sub Gestione_Sessione()
         Dim bAxess As Boolean
         Dim Messaggio_Ricevuto As String
         Dim ASCIIEncoding As New System.Text.ASCIIEncoding

@@ -45,7 +45,7 @@ Partial Public Class ZGATE
             For i As Integer = 1 To Array_TERM.Count - 1
                 If RicercaParametriINI(Array_TERM(i).Mac_Address, "EMAIL_ENABLED", Array_TERM(i).Group) = "Y" Then
                     Array_TERM(i).Thread = True
-                    Avvia(AddressOf New CheckEmail(i).a)
+                    Avvia(AddressOf New CheckEmail(i).Verifica_Terminale)
                 End If
             Next
 
