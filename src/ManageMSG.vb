@@ -42,8 +42,8 @@ Public Class ManageMSG
         ' This initial 10025-byte buffer only goes to the first read, which does not send it; the
         ' array returned by that read replaces it.
         Dim Messaggio_Da_Leggere As Byte() = New [Byte](10024) {}
-        Dim Messaggio_Letto As String = ""
-        Dim Msg_letto_Save As String = ""
+        Dim Tipo_Rilevato As String = ""
+        Dim Tipo_Dispositivo As String = ""
         Dim iTrnIni As Integer
         Dim iTrnFin As Integer
         Dim ArrTimb() As String
@@ -75,26 +75,26 @@ Public Class ManageMSG
                 If Messaggio_Da_Leggere.Length = 26 AndAlso (ASCIIEncoding.GetString(Messaggio_Da_Leggere).Substring(8, 15) = "    XPocketPlus" OrElse ASCIIEncoding.GetString(Messaggio_Da_Leggere).Substring(8, 15) = "       XPkt COM") Then
                     bAxess = True
                 End If
-                ' A failed check ends the session at once. On success the value in Msg_letto_Save
-                ' is kept in Messaggio_Letto, and later code uses it as the device-type letter
-                ' ("G", "O", "Z") passed to CalcCRC and the command helpers.
-                If FindCRC(Msg_letto_Save, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 0) = True Then
-                    Messaggio_Letto = Msg_letto_Save
+                ' A failed check ends the session at once. On success the device-type letter in
+                ' Tipo_Dispositivo is kept in Tipo_Rilevato; later code passes Tipo_Dispositivo
+                ' ("G", "O", "Z") to CalcCRC and the command helpers.
+                If FindCRC(Tipo_Dispositivo, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 0) = True Then
+                    Tipo_Rilevato = Tipo_Dispositivo
                 Else
                     disconnetti(networkStream, cSocket)
                     Exit While
                 End If
-                Dim Sringa_Messaggio As String
-                Sringa_Messaggio = ASCIIEncoding.GetString(Messaggio_Da_Leggere)
+                Dim Stringa_Messaggio As String
+                Stringa_Messaggio = ASCIIEncoding.GetString(Messaggio_Da_Leggere)
                 ' Mid is 1-based, so decoding starts at the second character; iDev goes back into
                 ' every outgoing frame as two hex digits.
-                iDev = DcharToByte(Mid(Sringa_Messaggio, 2))
+                iDev = DcharToByte(Mid(Stringa_Messaggio, 2))
                 ' Zero-based offsets 4 to 7 hold the 4-character terminal address that keys the
                 ' terminal list, as "GNG:" plus the trimmed address.
-                szAddress = Sringa_Messaggio.Substring(4, 4)
+                szAddress = Stringa_Messaggio.Substring(4, 4)
                 ' The 15 characters from offset 8 name the device model; padding is kept because
                 ' the names are compared below with their leading spaces.
-                Dim device As String = Sringa_Messaggio.Substring(8, 15)
+                Dim device As String = Stringa_Messaggio.Substring(8, 15)
                 Dim Find_Terminal As Boolean = False
                 Dim Find_TerminByTermnr As Boolean = False
                 Dim szDevice As String = ""
@@ -142,8 +142,8 @@ Public Class ManageMSG
                     Comando_Fine_Trasferimento = "41"
                     Comando_Off_Line = "42"
                 End If
-                If Msg_letto_Save = "G" Then
-                    Msg_letto_Save = "O"
+                If Tipo_Dispositivo = "G" Then
+                    Tipo_Dispositivo = "O"
                 End If
 
                 'Prelevo le timbrature dopo la prima timbratura
@@ -153,7 +153,7 @@ Public Class ManageMSG
                 ' that order.
                 If SEND_DATE_HOUR = "ALWAYS" Then
                     If (SEND_DATE_HOUR = "ALWAYS") Then
-                        If (Msg_letto_Save = "Z" OrElse bAxess) Then
+                        If (Tipo_Dispositivo = "Z" OrElse bAxess) Then
 
 
                             Dim T_Offset As String
@@ -185,7 +185,7 @@ Public Class ManageMSG
                             ' Passing 1 as the last argument makes CalcCRC work on the whole
                             ' outgoing buffer before it is sent; the reply read by the next call
                             ' is not checked.
-                            CalcCRC(Msg_letto_Save, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
+                            CalcCRC(Tipo_Dispositivo, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
                             Invio_RicezioneMessaggi(Messaggio_Da_Leggere, networkStream, True)
                         Else
                             ' Send OPEN
@@ -195,7 +195,7 @@ Public Class ManageMSG
                             ' built.
                             szMessagio = String.Format("{0}{1:X2}000101OPEN{2}32363331323200    {3}", Convert.ToChar(1), iDev, Convert.ToChar(2), Convert.ToChar(4))
                             Messaggio_Da_Leggere = ASCIIEncoding.GetBytes(szMessagio)
-                            CalcCRC(Msg_letto_Save, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
+                            CalcCRC(Tipo_Dispositivo, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
                             Invio_RicezioneMessaggi(Messaggio_Da_Leggere, networkStream, True)
 
                             ' Send Time Sincro
@@ -205,13 +205,13 @@ Public Class ManageMSG
                             Call DWordToOchar(szTime, StToSeconds(iTerm1))
                             szMessagio = String.Format("{0}{1:X2}000101TI,SE{2}{3}    {4}", Convert.ToChar(1), iDev, Convert.ToChar(2), szTime, Convert.ToChar(4))
                             Messaggio_Da_Leggere = ASCIIEncoding.GetBytes(szMessagio)
-                            CalcCRC(Msg_letto_Save, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
+                            CalcCRC(Tipo_Dispositivo, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
                             Invio_RicezioneMessaggi(Messaggio_Da_Leggere, networkStream, True)
 
                             ' Close OPEN
                             szMessagio = String.Format("{0}{1:X2}000101XX    {2}", Convert.ToChar(1), iDev, Convert.ToChar(4))
                             Messaggio_Da_Leggere = ASCIIEncoding.GetBytes(szMessagio)
-                            CalcCRC(Msg_letto_Save, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
+                            CalcCRC(Tipo_Dispositivo, bAxess, Messaggio_Da_Leggere, Messaggio_Da_Leggere.Length, 1)
                             Invio_RicezioneMessaggi(Messaggio_Da_Leggere, networkStream, True)
                         End If
                         ' Retry is reset and then incremented, so after a sync it is always 1.
@@ -224,13 +224,13 @@ Public Class ManageMSG
 
                 ' Restores the letter that FindCRC produced, undoing the "G" to "O" swap, for
                 ' every command of the download.
-                Msg_letto_Save = Messaggio_Letto
+                Tipo_Dispositivo = Tipo_Rilevato
 
                 ' Send Comando_Inizio_Trasferimento
                 Dim n_timb_Inviate As Integer = 0
                 ' iTrnFin is still 0 here because the start-transfer frame carries no index; the
                 ' reply holds the first record index and the declared count.
-                Dim Info_timbrature As String = Ricevi_Timbrature(Msg_letto_Save, bAxess, szAddress, iDev, iTrnFin, iTrnIni, networkStream, Comando_Inizio_Trasferimento)
+                Dim Info_timbrature As String = Ricevi_Timbrature(Tipo_Dispositivo, bAxess, szAddress, iDev, iTrnFin, iTrnIni, networkStream, Comando_Inizio_Trasferimento)
                 ' The index is two decoded bytes, high then low, from characters 7 and 9: a high
                 ' of 1 and a low of 44 give 1*256+44 = 300.
                 iTrnIni = DcharToByte(Mid(Info_timbrature, 7)) * 256 + DcharToByte(Mid(Info_timbrature, 9))
@@ -260,7 +260,7 @@ Public Class ManageMSG
 
                             ' Sends the continuation command with the last stored index as four
                             ' hex digits, so the terminal resumes after it.
-                            Info_timbrature = Ricevi_Timbrature(Msg_letto_Save, bAxess, szAddress, iDev, iTrnFin, iTrnIni, networkStream, Comando_Fine_Trasferimento)
+                            Info_timbrature = Ricevi_Timbrature(Tipo_Dispositivo, bAxess, szAddress, iDev, iTrnFin, iTrnIni, networkStream, Comando_Fine_Trasferimento)
                             Dim iTrnFin_Prec As Integer = iTrnFin
                             ' A reply under 9 characters, including the empty string returned on
                             ' error, or one that holds no new record, ends the download even when
@@ -294,10 +294,10 @@ Public Class ManageMSG
                             Dim n_open As Integer
                             n_open = 1
                             WriteToEventLog("Commit - Inizio: " & iTrnIni & " Fine +1 : " & n_open, 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
-                            Info_timbrature = Ricevi_Timbrature(Msg_letto_Save, bAxess, szAddress, iDev, n_open, iTrnIni, networkStream, Comando_Off_Line)
+                            Info_timbrature = Ricevi_Timbrature(Tipo_Dispositivo, bAxess, szAddress, iDev, n_open, iTrnIni, networkStream, Comando_Off_Line)
                         Else
                             WriteToEventLog("Commit - Inizio: " & iTrnIni & " Fine +1 : " & iTrnFin + 1, 1, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
-                            Info_timbrature = Ricevi_Timbrature(Msg_letto_Save, bAxess, szAddress, iDev, iTrnFin + 1, iTrnIni, networkStream, Comando_Off_Line)
+                            Info_timbrature = Ricevi_Timbrature(Tipo_Dispositivo, bAxess, szAddress, iDev, iTrnFin + 1, iTrnIni, networkStream, Comando_Off_Line)
                         End If
 
                         ' Records reach the output files only after the commit reply reads "OK",
@@ -371,7 +371,7 @@ Public Class ManageMSG
         Try
             Dim sMessaggio As String
             Dim Messaggio_Ricevuto As String
-            Dim Messaggio_Ricevuto_Da_Arduino As Byte()
+            Dim Messaggio_Ricevuto_Da_Terminale As Byte()
             sMessaggio = ""
             Dim ASCIIEncoding As New System.Text.ASCIIEncoding, iLen As Integer
             ' iLen is the exact frame length passed to CalcCRC: 9 for start (1+2+1+2+1+space+CR),
@@ -398,9 +398,9 @@ Public Class ManageMSG
             CalcCRC(devType, isAxess, buffTx, iLen, 1)
             ' Sends the frame and collects the reply text until one of Ricezione_Timbrature's stop
             ' rules fires; for codes 42 and 45 the reply is reduced to "OK" or "KO".
-            Messaggio_Ricevuto_Da_Arduino = Ricezione_Timbrature(buffTx, networkStream, devType, szDev, isAxess, Tipo_Comando)
+            Messaggio_Ricevuto_Da_Terminale = Ricezione_Timbrature(buffTx, networkStream, devType, szDev, isAxess, Tipo_Comando)
 
-            Messaggio_Ricevuto = ASCIIEncoding.GetString(Messaggio_Ricevuto_Da_Arduino)
+            Messaggio_Ricevuto = ASCIIEncoding.GetString(Messaggio_Ricevuto_Da_Terminale)
 
             Ricevi_Timbrature = Messaggio_Ricevuto
         Catch ex As Exception
@@ -420,7 +420,7 @@ Public Class ManageMSG
         Try
 
             Dim RigheTimbrature() As String
-            Dim OckToDWord As UInt32
+            Dim Secondi As UInt32
 
             Dim DatiTimb As String
             Dim lDateTime As DateTime
@@ -450,8 +450,8 @@ Public Class ManageMSG
 
                     ' Seconds decoded from character 23 become a date through SecondsToSt; it is
                     ' written as day/month/two-digit year hour:minute at positions 14-27.
-                    OckToDWord = OcharToDWord(Mid(RigheTimbrature(o), 23))
-                    SecondsToSt(lDateTime, OckToDWord)                           ' conversione  secondi lDateTime
+                    Secondi = OcharToDWord(Mid(RigheTimbrature(o), 23))
+                    SecondsToSt(lDateTime, Secondi)                           ' conversione  secondi lDateTime
                     Mid(DatiTimb, 14) = String.Format("{0:D2}/{1:D2}/{2:D2} {3:D2}:{4:D2}",
                           lDateTime.Day, lDateTime.Month, lDateTime.Year Mod 100, lDateTime.Hour, lDateTime.Minute)
                     Mid(DatiTimb, 28) = " "
@@ -470,9 +470,9 @@ Public Class ManageMSG
                     ' "M" only when both bits of mask &H60 are set; a single bit, such as &H20
                     ' alone, gives "P".
                     If (DcharToByte(Mid(RigheTimbrature(o), 31)) And &H60) = &H60 Then
-                        Mid(DatiTimb, 39) = "M ".Substring(0, 2)
+                        Mid(DatiTimb, 39) = "M "
                     Else
-                        Mid(DatiTimb, 39) = "P ".Substring(0, 2)
+                        Mid(DatiTimb, 39) = "P "
                     End If
 
                     Dim K_Int As Integer
@@ -533,12 +533,12 @@ Public Class ManageMSG
                                 )
                     ' Needs at least six characters from character 33 onward, otherwise Substring
                     ' throws into the Catch.
-                    Mid(DatiTimb, 38) = Convert.ToString(Mid(RigheTimbrature(o), 33)).Substring(0, 6)
+                    Mid(DatiTimb, 38) = Mid(RigheTimbrature(o), 33).Substring(0, 6)
 
                     ' Puts out year (4 digits), month and day, then hour and minute with seconds
                     ' always "00", since this layout has no seconds.
                     RIS = Mid(DatiTimb, 27, 4) & Mid(DatiTimb, 24, 2) & Mid(DatiTimb, 21, 2) & ","
-                    RIS = RIS & Mid(DatiTimb, 32, 2) & Mid(DatiTimb, 35, 2) & Microsoft.VisualBasic.Right("00", 2) & ","
+                    RIS = RIS & Mid(DatiTimb, 32, 2) & Mid(DatiTimb, 35, 2) & "00" & ","
                     ' The direction flag is 1 when the character at INDEX_ELINK is "0", and 0
                     ' otherwise.
                     RIS = RIS & IIf(Mid(RigheTimbrature(o), ZGATE.INDEX_ELINK, 1) = "0", "1", "0") & ","
@@ -550,7 +550,7 @@ Public Class ManageMSG
                     If Lista_Timb.Count - 1 < K_Int Then
                         ReDim Preserve Lista_Timb(K_Int)
                         RIS = Mid(DatiTimb, 27, 4) & Mid(DatiTimb, 24, 2) & Mid(DatiTimb, 21, 2) & ","
-                        RIS = RIS & Mid(DatiTimb, 32, 2) & Mid(DatiTimb, 35, 2) & Microsoft.VisualBasic.Right("00", 2) & ","
+                        RIS = RIS & Mid(DatiTimb, 32, 2) & Mid(DatiTimb, 35, 2) & "00" & ","
                         RIS = RIS & IIf(Mid(RigheTimbrature(o), ZGATE.INDEX_ELINK, 1) = "0", "1", "0") & ","
                         RIS = RIS & Mid(DatiTimb, 42, 2) & "," & Mid(DatiTimb, 11, 9) & ",00,0,1"
 
@@ -560,7 +560,7 @@ Public Class ManageMSG
                     ElseIf Lista_Timb(K_Int) = "" Then
                         N_Timb = N_Timb + 1
                         RIS = Mid(DatiTimb, 27, 4) & Mid(DatiTimb, 24, 2) & Mid(DatiTimb, 21, 2) & ","
-                        RIS = RIS & Mid(DatiTimb, 32, 2) & Mid(DatiTimb, 35, 2) & Microsoft.VisualBasic.Right("00", 2) & ","
+                        RIS = RIS & Mid(DatiTimb, 32, 2) & Mid(DatiTimb, 35, 2) & "00" & ","
                         RIS = RIS & IIf(Mid(RigheTimbrature(o), ZGATE.INDEX_ELINK, 1) = "0", "1", "0") & ","
                         RIS = RIS & Mid(DatiTimb, 42, 2) & "," & Mid(DatiTimb, 11, 9) & ",00,0,1"
 
@@ -577,7 +577,6 @@ Public Class ManageMSG
             ' Logs and returns the index reached so far; records already stored stay in the list.
             WriteToEventLog("Listener TCP - Salva_Timbrature " & ex.ToString(), 0, Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_ELINK.txt")
         End Try
-        Salva_Timbrature = Salva_Timbrature
     End Function
     '-------------------------------------------------------------
     ' Codice originale utilizzato dal demone ZGate
@@ -622,7 +621,7 @@ Public Class ManageMSG
         End Try
     End Function
     '-------------------------------------------------------------
-    ' Funzione che manda un comando Arduino e restituise il messaggio che ha generato
+    ' Funzione che manda un comando al terminale e restituise il messaggio che ha generato
     '-------------------------------------------------------------
     Private Function Invio_RicezioneMessaggi(ByVal Messaggio_Da_Inviare As Byte(), ByVal NetworkStream As NetworkStream, ByVal b_Invia_Ricevi As Boolean) As Byte()
         ' With True, sends the frame, then spins until data is available; with False it only
