@@ -399,9 +399,9 @@ Public Class Support
     ''' nothing outside hour ORA_BACK or once today's date is recorded.
     ''' </summary>
     Public Shared Sub Verifica_Backup_ini()
-        Dim NomeBackuUp As String = "bckZGATE.zip"
+        Dim NomeBackUp As String = "bckZGATE.zip"
         If APP_NAME = "XPort" Then
-            NomeBackuUp = "bckXPort.zip"
+            NomeBackUp = "bckXPort.zip"
         End If
         Try
             ' ORA_BACK is compared with the two-digit hour, so it must be written like "07" to
@@ -422,9 +422,9 @@ Public Class Support
                         ' archive.
                         If DATA_BACK.Trim <> "" Then
                             If Left(DATA_BACK, 4) <> Left(Now.ToString("yyyyMMdd"), 4) Then
-                                If File.Exists(strPath & NomeBackuUp) Then
-                                    File.Copy(strPath & NomeBackuUp, strPath & Replace(NomeBackuUp, ".zip", "") & "_" & Left(DATA_BACK, 4) & ".zip")
-                                    File.Delete(strPath & NomeBackuUp)
+                                If File.Exists(strPath & NomeBackUp) Then
+                                    File.Copy(strPath & NomeBackUp, strPath & Replace(NomeBackUp, ".zip", "") & "_" & Left(DATA_BACK, 4) & ".zip")
+                                    File.Delete(strPath & NomeBackUp)
                                 End If
                             End If
                         End If
@@ -433,7 +433,7 @@ Public Class Support
 
                         ' The timestamped copy is added to the archive and then deleted, so only
                         ' the zip keeps it.
-                        compress(strPath & NomeBackuUp, strPath & NomeFileDest)
+                        compress(strPath & NomeBackUp, strPath & NomeFileDest)
                         File.Delete(strPath & NomeFileDest)
 
                         ' The day is recorded both in the INI and in memory. Later calls in the
@@ -467,7 +467,7 @@ Public Class Support
     Private Shared Sub Elimina_File_Temporanei()
         Try
             Dim i As Integer
-            Dim NomeBackuUp As String
+            Dim NomeBackUp As String
             Dim strPath As String
             Dim filesToDelete As FileInfo(), fiCurrentFile As FileInfo
             Dim dirInfo As System.IO.DirectoryInfo
@@ -495,7 +495,7 @@ Public Class Support
                     End If
                 End If
 
-                NomeBackuUp = "ZPORTAL_SENT.zip"
+                NomeBackUp = "ZPORTAL_SENT.zip"
                 ' The SENT folder lives under the terminal's GROUP_PATH. Terminals sharing a group
                 ' path process the same folder, so the later ones find it already emptied.
                 strPath = RicercaParametriINI(Array_TERM(i).Mac_Address, "GROUP_PATH", Array_TERM(i).Group)
@@ -503,7 +503,7 @@ Public Class Support
                     dirInfo = New DirectoryInfo(strPath & "\SENT\")
                     filesToDelete = dirInfo.GetFiles("*.DAT")
                     For Each fiCurrentFile In filesToDelete
-                        compress(strPath & "\SENT\" & NomeBackuUp, fiCurrentFile.FullName)
+                        compress(strPath & "\SENT\" & NomeBackUp, fiCurrentFile.FullName)
                         File.Delete(fiCurrentFile.FullName)
                     Next
                 End If
@@ -521,17 +521,17 @@ Public Class Support
     ''' </summary>
     Private Shared _zipfile As New C1ZipFile
     ''' <summary>
-    ''' Creates Dest when it does not exist, otherwise opens it, then adds the single file FIle
+    ''' Creates Dest when it does not exist, otherwise opens it, then adds the single file Source
     ''' through AddFileList.
     ''' </summary>
-    Private Shared Sub compress(ByVal Dest As String, ByVal FIle As String)
+    Private Shared Sub compress(ByVal Dest As String, ByVal Source As String)
         If Not System.IO.File.Exists(Dest) Then
             _zipfile.Create(Dest)
         Else
             _zipfile.Open(Dest)
         End If
 
-        AddFileList(FIle, 0)
+        AddFileList(Source, 0)
     End Sub
 
     ''' <summary>
@@ -540,7 +540,6 @@ Public Class Support
     ''' </summary>
     Private Shared Sub AddFileList(ByVal files As String, ByVal pathLevels As Integer)
         Dim mesg As String = ""
-        Dim start As Long = System.DateTime.Now.Ticks
         Try
             _zipfile.Entries.Add(files, pathLevels)
         Catch ex As Exception
@@ -693,10 +692,10 @@ Public Class Support
                 If Directory.Exists(System.IO.Path.GetDirectoryName(PathDest)) Then
                     WritePathDest = True
                     For ii = 0 To 5
-                        Dim x1 As String = RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ii = 0, "", CStr(ii)), Current_GROUP)
-                        If x1 <> "" Then
-                            If System.IO.Path.GetDirectoryName(x1) <> "" Then
-                                If System.IO.Path.GetDirectoryName(PathDest) = System.IO.Path.GetDirectoryName(x1) Then
+                        Dim TMB_File As String = RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ii = 0, "", CStr(ii)), Current_GROUP)
+                        If TMB_File <> "" Then
+                            If System.IO.Path.GetDirectoryName(TMB_File) <> "" Then
+                                If System.IO.Path.GetDirectoryName(PathDest) = System.IO.Path.GetDirectoryName(TMB_File) Then
                                     WritePathDest = False
                                     Exit For
                                 End If
@@ -728,10 +727,10 @@ Public Class Support
             ' suffix applies to TMB_NAME, ALLTMB_NAME and FMT_NAME.
             For ii = 0 To 5
                 Dim Current_TMB_File As String = RicercaParametriINI(Current_MAC, TMB_NAME & IIf(ii = 0, "", CStr(ii)), Current_GROUP)
-                Dim u As String = RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ii = 0, "", CStr(ii)), Current_GROUP)
+                Dim Current_ALLTMB_File As String = RicercaParametriINI(Current_MAC, ALLTMB_NAME & IIf(ii = 0, "", CStr(ii)), Current_GROUP)
                 ' A format is processed when either its TMB_NAME key or its ALLTMB_NAME key has a
                 ' value.
-                If Current_TMB_File <> "" Or u <> "" Then
+                If Current_TMB_File <> "" Or Current_ALLTMB_File <> "" Then
                     Dim FileDest_ini As Boolean = False
                     ' FileDest_ini comes back True when the format line is flagged "DB -" in
                     ' format.dat. That also sends the record to the portal file and suppresses the
@@ -768,11 +767,11 @@ Public Class Support
 
                     ' The companion file gets no lock redirection; it is written whenever its
                     ' folder exists.
-                    If u <> "" Then
-                        If System.IO.Path.GetDirectoryName(u) <> "" Then
-                            FileDestAcc = u
+                    If Current_ALLTMB_File <> "" Then
+                        If System.IO.Path.GetDirectoryName(Current_ALLTMB_File) <> "" Then
+                            FileDestAcc = Current_ALLTMB_File
                         Else
-                            FileDestAcc = percorso_OutPath & u
+                            FileDestAcc = percorso_OutPath & Current_ALLTMB_File
                         End If
                     End If
 
@@ -824,10 +823,10 @@ Public Class Support
                         ' file-name parts of the TMB_NAME and ALLTMB_NAME values are used.
                         If File.Exists(PathDest & "\TMB.LOK") Then
                             FileDest = PathDest & Path.GetFileName(Current_TMB_File) & ".$$$"
-                            FileDestAcc = PathDest & Path.GetFileName(u) & ".$$$"
+                            FileDestAcc = PathDest & Path.GetFileName(Current_ALLTMB_File) & ".$$$"
                         Else
                             FileDest = PathDest & Path.GetFileName(Current_TMB_File)
-                            FileDestAcc = PathDest & Path.GetFileName(u)
+                            FileDestAcc = PathDest & Path.GetFileName(Current_ALLTMB_File)
                         End If
                         Scrivi_File(FileDest, FileDestAcc, tmb_conv, False)
                     End If
@@ -1674,8 +1673,7 @@ Public Class Support
         ' SENT, ERR and LOG are created only together with a new terminal folder; an existing
         ' folder is left as it is.
         If Not Directory.Exists(strFolder) Then
-            Dim directory As System.IO.DirectoryInfo
-            directory = System.IO.Directory.CreateDirectory(strFolder)
+            System.IO.Directory.CreateDirectory(strFolder)
             System.IO.Directory.CreateDirectory(strFolder & "SENT\")
             System.IO.Directory.CreateDirectory(strFolder & "ERR\")
             System.IO.Directory.CreateDirectory(strFolder & "LOG\")
@@ -1765,11 +1763,9 @@ Public Class Support
 
         Try
 
-            Dim data2 As String = xml                                    'string to write to stream
-            ' Despite the variable name, this is ASCIIEncoding, so characters outside ASCII are
-            ' sent as "?".
-            Dim UnicodeEncoding As New System.Text.ASCIIEncoding() 'number to bytes
-            Dim PostData As Byte() = UnicodeEncoding.GetBytes(xml)
+            ' Characters outside ASCII are sent as "?".
+            Dim ascii As New System.Text.ASCIIEncoding() 'number to bytes
+            Dim PostData As Byte() = ascii.GetBytes(xml)
             Dim HTTPRequest As HttpWebRequest = CType(WebRequest.Create(url), HttpWebRequest) 'create a httpwebconnection
             Dim replyFromServer As String
             ' default value = True
@@ -1845,10 +1841,10 @@ Public Class Support
     ''' </summary>
     Public Shared Sub Gestione_Msg_Relays(ByVal Risp_Gaw As String, ByVal UID As String, ByVal ID_Term As String)
         Dim i As Integer
-        Dim s As String = ""
-        Dim ALLUID As String = ""
+        Dim Flag As String = ""
+        Dim Valore As String = ""
         If Risp_Gaw.Contains("set relays") Then
-            Dim Relay, Relay_Status As String
+            Dim Relay, Destinatario As String
             Dim tree_Param As String()
             Dim tree_tmp As String()
             Dim x As Integer
@@ -1859,10 +1855,10 @@ Public Class Support
             Relay = Relay.Replace("|set relays|", "")
             tree_tmp = Relay.Split("-")
             For x = 0 To tree_tmp.Count - 1
-                Relay_Status = ""
+                Destinatario = ""
                 Relay = ""
-                ALLUID = ""
-                s = ""
+                Valore = ""
+                Flag = ""
                 'Get Relays Params
 
                 'Check if single Term or MULTI UID
@@ -1873,32 +1869,32 @@ Public Class Support
                 For i = 0 To tree_Param.Count - 1
                     Select Case i
                         Case 0
-                            Relay_Status = tree_Param(i)
+                            Destinatario = tree_Param(i)
                         Case 1
                             Relay = tree_Param(i)
                         Case 2
-                            ALLUID = tree_Param(i)
+                            Valore = tree_Param(i)
                         Case 3
-                            s = tree_Param(i)
+                            Flag = tree_Param(i)
                             ' A target containing "|" is matched against UID|GROUP_NR|four-digit
                             ' TERM_NR of each terminal. Any other target is matched against the
                             ' four-digit TERM_NR alone, such as "0003".
-                            If Relay_Status.Contains("|") Then
+                            If Destinatario.Contains("|") Then
                                 Dim y As Integer
                                 For y = 1 To Array_TERM.Count - 1
-                                    If Relay_Status = RicercaParametriINI(Array_TERM(y).Mac_Address, "UID", "GLOBAL") & "|" & RicercaParametriINI(Array_TERM(y).Mac_Address, "GROUP_NR", Array_TERM(y).Group) & "|" & Right("0000" & RicercaParametriINI(Array_TERM(y).Mac_Address, "TERM_NR", Array_TERM(y).Group), 4) Then
+                                    If Destinatario = RicercaParametriINI(Array_TERM(y).Mac_Address, "UID", "GLOBAL") & "|" & RicercaParametriINI(Array_TERM(y).Mac_Address, "GROUP_NR", Array_TERM(y).Group) & "|" & Right("0000" & RicercaParametriINI(Array_TERM(y).Mac_Address, "TERM_NR", Array_TERM(y).Group), 4) Then
                                         ' Terminals whose folder does not exist are skipped.
                                         If Directory.Exists(Array_TERM(y).OutputPath & Array_TERM(y).Folder) Then
                                             ' Flag "0" writes setting 1; flag "1" with value "0"
                                             ' writes 255; otherwise the setting is the value times
                                             ' ten. For example, "0003_2_5_1" appends "relay=2,50"
                                             ' for terminal 0003.
-                                            If s = "0" Then
+                                            If Flag = "0" Then
                                                 File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & "1" & vbCrLf)
-                                            ElseIf s = "1" And ALLUID = "0" Then
+                                            ElseIf Flag = "1" And Valore = "0" Then
                                                 File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & "255" & vbCrLf)
                                             Else
-                                                File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & CStr(Val(ALLUID) * 10) & vbCrLf)
+                                                File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & CStr(Val(Valore) * 10) & vbCrLf)
                                             End If
                                         End If
                                     End If
@@ -1906,14 +1902,14 @@ Public Class Support
                             Else
                                 Dim y As Integer
                                 For y = 1 To Array_TERM.Count - 1
-                                    If Relay_Status = Right("0000" & RicercaParametriINI(Array_TERM(y).Mac_Address, "TERM_NR", Array_TERM(y).Group), 4) Then
+                                    If Destinatario = Right("0000" & RicercaParametriINI(Array_TERM(y).Mac_Address, "TERM_NR", Array_TERM(y).Group), 4) Then
                                         If Directory.Exists(Array_TERM(y).OutputPath & Array_TERM(y).Folder) Then
-                                            If s = "0" Then
+                                            If Flag = "0" Then
                                                 File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & "1" & vbCrLf)
-                                            ElseIf s = "1" And ALLUID = "0" Then
+                                            ElseIf Flag = "1" And Valore = "0" Then
                                                 File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & "255" & vbCrLf)
                                             Else
-                                                File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & CStr(Val(ALLUID) * 10) & vbCrLf)
+                                                File.AppendAllText(Array_TERM(y).OutputPath & Array_TERM(y).Folder & "\relay.cmd", "relay=" & Relay & "," & CStr(Val(Valore) * 10) & vbCrLf)
                                             End If
                                         End If
                                     End If
