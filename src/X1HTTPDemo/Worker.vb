@@ -50,7 +50,7 @@ Partial Class Worker
                 Dim requestStatus As Boolean = HandleMyRequest(context.Request, reply)
 
                 If Not requestStatus Then
-                    If httpoptions.closesocket Then
+                    If X1HTTPReply.closesocket Then
                         context.Response.StatusCode = HttpStatusCode.NotFound
                         response = context.Response
                         response.ContentType = "text/plain"
@@ -102,7 +102,7 @@ Partial Class Worker
                     response.ContentType = "text/plain"
                     response.ContentLength64 = bytes2.Length
 
-                    If httpoptions.delayreply Then
+                    If X1HTTPReply.delayreply Then
                         Dim offset As Integer
                         Const pkLength As Integer = 10 ' senza dilatare i tempi, la lunghezza potrebbe essere sufficientemente grande per ottenere un messaggio urgente, ad es. allarme su dispositivo molto più veloce
 
@@ -116,7 +116,7 @@ Partial Class Worker
                         End While
 
                         ' Remaining characters to send, the last part
-                        offset = bytes2.Length Mod 10
+                        offset = bytes2.Length Mod pkLength
                         If offset <> 0 Then
                             response.OutputStream.Write(bytes2, bytes2.Length - offset, offset)
                         End If
@@ -129,7 +129,7 @@ Partial Class Worker
 
                     WriteToEventLog("Reply: " + reply.Replace(vbCrLf, " ").ToString(), 1, "MyLog")
 
-                    If httpoptions.closesocket Then response.Close()
+                    If X1HTTPReply.closesocket Then response.Close()
 
                     Verifica_Backup_ini()
 
@@ -144,12 +144,6 @@ Partial Class Worker
         End Try
 
     End Sub
-
-    Private Shared Function InlineAssignHelper(Of T)(ByRef target As T, ByVal value As T) As T
-        target = value
-        Return value
-    End Function
-
 
     Private Function genera_Random() As String
 
@@ -369,11 +363,11 @@ Partial Class Worker
         Dim ONLINE_RELAY_OUT_NR As String
         Dim ONLINE_RELAY_OUT_TIME As String
         Dim TimeOut_ONLINE_RELAY As String
-        Dim wsz_risposta_ValnotiaWS As String
-        Dim key As String
-        Dim tagType As String
-        Dim terminalID As String
-        Dim stringone As String
+        Dim wsz_richiesta_ValnotiaWS As String
+        Dim Key As String
+        Dim TagType As String
+        Dim TerminalID As String
+        Dim Risposta_WS As String
 
         Dim wsz_ValnotiaWS As New Global.ZGATE.wr_gaw_transonline.gaws_ftransonlineWSService
 
@@ -470,22 +464,22 @@ Partial Class Worker
             TerminalID = Right("0000" & RicercaParametriINI(Array_TERM(xz).Mac_Address, "TERM_NR", Array_TERM(xz).Group), 4)
 
             ' risposta da portal: OK|OK|... oppure OK|KO| | (SEMPRE OK|6 numeri)
-            wsz_risposta_ValnotiaWS = "<?xml version=""1.0"" encoding=""utf-8""?> "
-            wsz_risposta_ValnotiaWS += "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
-            wsz_risposta_ValnotiaWS += "<SOAP-ENV:Body><gaws_ftransonline_Run xmlns=""http://gaws_ftransonline.ws.localhost/"">" + "<m_UserName>" + SecurityElement.Escape(User_ValnotiaWS) + "</m_UserName><m_Password>" + SecurityElement.Escape(Password_ValnotiaWS) + "</m_Password><m_Company>" + SecurityElement.Escape(Ambiente_ValnotiaWS) + "</m_Company><pANMACTER>" + SecurityElement.Escape(ANMACTER) + "</pANMACTER><pIDSYSTEM>" + SecurityElement.Escape(ID_Receiver) + "</pIDSYSTEM><pIDTERM>" + SecurityElement.Escape(TerminalID) + "</pIDTERM><pDATE>" + SecurityElement.Escape(pDate) + "</pDATE><pTIME>" + SecurityElement.Escape(pTime) + "</pTIME><pVERSUS>" + SecurityElement.Escape(Versus) + "</pVERSUS><pTICKET>" + SecurityElement.Escape(Key) + "</pTICKET><pCAUSAL>" + SecurityElement.Escape(TagType) + "</pCAUSAL></gaws_ftransonline_Run>" + "</SOAP-ENV:Body></SOAP-ENV:Envelope>"
+            wsz_richiesta_ValnotiaWS = "<?xml version=""1.0"" encoding=""utf-8""?> "
+            wsz_richiesta_ValnotiaWS += "<SOAP-ENV:Envelope xmlns:SOAP-ENV=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:xsd=""http://www.w3.org/2001/XMLSchema"" xmlns:xsi=""http://www.w3.org/2001/XMLSchema-instance"">"
+            wsz_richiesta_ValnotiaWS += "<SOAP-ENV:Body><gaws_ftransonline_Run xmlns=""http://gaws_ftransonline.ws.localhost/"">" + "<m_UserName>" + SecurityElement.Escape(User_ValnotiaWS) + "</m_UserName><m_Password>" + SecurityElement.Escape(Password_ValnotiaWS) + "</m_Password><m_Company>" + SecurityElement.Escape(Ambiente_ValnotiaWS) + "</m_Company><pANMACTER>" + SecurityElement.Escape(ANMACTER) + "</pANMACTER><pIDSYSTEM>" + SecurityElement.Escape(ID_Receiver) + "</pIDSYSTEM><pIDTERM>" + SecurityElement.Escape(TerminalID) + "</pIDTERM><pDATE>" + SecurityElement.Escape(pDate) + "</pDATE><pTIME>" + SecurityElement.Escape(pTime) + "</pTIME><pVERSUS>" + SecurityElement.Escape(Versus) + "</pVERSUS><pTICKET>" + SecurityElement.Escape(Key) + "</pTICKET><pCAUSAL>" + SecurityElement.Escape(TagType) + "</pCAUSAL></gaws_ftransonline_Run>" + "</SOAP-ENV:Body></SOAP-ENV:Envelope>"
 
             WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & " chiamata WS online: " & transaction, 1, "MyLog")
 
             If GetINIString("MODALITA", "1", "GLOBAL", "") = "1" Then
-                stringone = Invio_WS_CDATA(wsz_risposta_ValnotiaWS, wsurl)
+                Risposta_WS = Invio_WS_CDATA(wsz_richiesta_ValnotiaWS, wsurl)
             Else
-                stringone = wsz_ValnotiaWS.gaws_ftransonline_Run(User_ValnotiaWS, Password_ValnotiaWS, Ambiente_ValnotiaWS, ANMACTER, ID_Receiver, TerminalID, pDate, pTime, Versus, Key, TagType)
+                Risposta_WS = wsz_ValnotiaWS.gaws_ftransonline_Run(User_ValnotiaWS, Password_ValnotiaWS, Ambiente_ValnotiaWS, ANMACTER, ID_Receiver, TerminalID, pDate, pTime, Versus, Key, TagType)
             End If
 
-            WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & " risposta WS online: " & stringone, 1, "MyLog")
+            WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & " risposta WS online: " & Risposta_WS, 1, "MyLog")
 
 
-            If Left(stringone, 2) = "OK" Then
+            If Left(Risposta_WS, 2) = "OK" Then
                 Array_TERM(xz).GawOffline = False
                 WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & " Risposta Terminale", 1, "MyLog")
                 If Not IO.Directory.Exists(Array_TERM(xz).OutputPath & Array_TERM(xz).Folder & "\") Then
@@ -496,13 +490,13 @@ Partial Class Worker
                 End If
                 File.AppendAllText(Array_TERM(xz).OutputPath & Array_TERM(xz).Folder & "\LOG\tmb_online_" & Mid(transaction, 1, transaction.IndexOf(",")) & ".txt", transaction & vbCrLf)
 
-                If Left(stringone, 5) = "OK|OK" Then
+                If Left(Risposta_WS, 5) = "OK|OK" Then
                     Array_TERM(xz).LastBadge_OK = arr(4)
-                    If stringone.Contains("set relays") Then Gestione_Msg_Relays(stringone, ANMACTER, TerminalID)
+                    If Risposta_WS.Contains("set relays") Then Gestione_Msg_Relays(Risposta_WS, ANMACTER, TerminalID)
                     WriteToEventLog("screen=" & ONLINE_MSG_OK & vbCrLf & "beep=1" & vbCrLf & "relay=" & ONLINE_RELAY_OUT & "," & TimeOut_ONLINE_RELAY, 1, "MyLog")
                     Return "screen=" & ONLINE_MSG_OK & vbCrLf & "beep=1" & vbCrLf & "relay=" & ONLINE_RELAY_OUT & "," & TimeOut_ONLINE_RELAY
                 Else
-                    If stringone.Contains("set relays") Then Gestione_Msg_Relays(stringone, ANMACTER, TerminalID)
+                    If Risposta_WS.Contains("set relays") Then Gestione_Msg_Relays(Risposta_WS, ANMACTER, TerminalID)
                     Return ("screen=" & ONLINE_MSG_KO & vbCrLf & "beep=3" & vbCrLf & "relay=0")
                 End If
 
@@ -512,14 +506,14 @@ Partial Class Worker
                     WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & CStr(R + 1) & "° chiamata WS online", 1, "MyLog")
 
                     If GetINIString("MODALITA", "1", "GLOBAL", "") = "1" Then
-                        stringone = Invio_WS_CDATA(wsz_risposta_ValnotiaWS, wsurl)
+                        Risposta_WS = Invio_WS_CDATA(wsz_richiesta_ValnotiaWS, wsurl)
                     Else
-                        stringone = wsz_ValnotiaWS.gaws_ftransonline_Run(User_ValnotiaWS, Password_ValnotiaWS, Ambiente_ValnotiaWS, ANMACTER, ID_Receiver, TerminalID, pDate, pTime, Versus, Key, TagType)
+                        Risposta_WS = wsz_ValnotiaWS.gaws_ftransonline_Run(User_ValnotiaWS, Password_ValnotiaWS, Ambiente_ValnotiaWS, ANMACTER, ID_Receiver, TerminalID, pDate, pTime, Versus, Key, TagType)
                     End If
 
-                    WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & CStr(R + 1) & "° risposta WS online: " & stringone, 1, "MyLog")
+                    WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & CStr(R + 1) & "° risposta WS online: " & Risposta_WS, 1, "MyLog")
 
-                    If Left(stringone, 2) = "OK" Then
+                    If Left(Risposta_WS, 2) = "OK" Then
                         Array_TERM(xz).GawOffline = False
 
                         WriteToEventLog("Ore " & Format(Now(), "dd/MM/yyyy HH:mm:ss.fff") & " Risposta Terminale", 1, "MyLog")
@@ -531,12 +525,12 @@ Partial Class Worker
                         End If
                         File.AppendAllText(Array_TERM(xz).OutputPath & Array_TERM(xz).Folder & "\LOG\tmb_online_" & Mid(transaction, 1, transaction.IndexOf(",")) & ".txt", transaction & vbCrLf)
 
-                        If Left(stringone, 5) = "OK|OK" Then
+                        If Left(Risposta_WS, 5) = "OK|OK" Then
                             Array_TERM(xz).LastBadge_OK = arr(4)
-                            If stringone.Contains("set relays") Then Gestione_Msg_Relays(stringone, ANMACTER, TerminalID)
+                            If Risposta_WS.Contains("set relays") Then Gestione_Msg_Relays(Risposta_WS, ANMACTER, TerminalID)
                             Return "screen=" & ONLINE_MSG_OK & vbCrLf & "beep=1" & vbCrLf & "relay=" & ONLINE_RELAY_OUT & "," & TimeOut_ONLINE_RELAY
                         Else
-                            If stringone.Contains("set relays") Then Gestione_Msg_Relays(stringone, ANMACTER, TerminalID)
+                            If Risposta_WS.Contains("set relays") Then Gestione_Msg_Relays(Risposta_WS, ANMACTER, TerminalID)
                             Return ("screen=" & ONLINE_MSG_KO & vbCrLf & "beep=3" & vbCrLf & "relay=0")
 
                         End If
@@ -570,32 +564,28 @@ Partial Class Worker
 
         ' crea il messaggio di allarme da scrivere
 
-        Dim s_data As String
-
         Dim Messaggio As String
         Dim File_Out As String
         Dim Input_Portal As String
-        Dim Group_Page As String
+        Dim Group_Path As String
 
 
-        s_data = transazione
-
-        Messaggio = ConvertiFile(s_data, "_ACC", Array_TERM(xz).Mac_Address, Array_TERM(xz).Group, xz, True, True, False)
+        Messaggio = ConvertiFile(transazione, "_ACC", Array_TERM(xz).Mac_Address, Array_TERM(xz).Group, xz, True, True, False)
 
         Input_Portal = RicercaParametriINI(Array_TERM(xz).Mac_Address, "Z-PORTAL_FILENAME", Array_TERM(xz).Group)
-        Group_Page = RicercaParametriINI(Array_TERM(xz).Mac_Address, "GROUP_PATH", Array_TERM(xz).Group)
+        Group_Path = RicercaParametriINI(Array_TERM(xz).Mac_Address, "GROUP_PATH", Array_TERM(xz).Group)
 
-        If File.Exists(Group_Page & "Lock.lck") Then
-            File_Out = Group_Page & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$"
+        If File.Exists(Group_Path & "Lock.lck") Then
+            File_Out = Group_Path & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$"
         Else
-            File_Out = Group_Page & IIf(Input_Portal = "", "TMB.DAT", Input_Portal)
+            File_Out = Group_Path & IIf(Input_Portal = "", "TMB.DAT", Input_Portal)
 
             ' se esiste il lock.$$$ aspetto ad aggiungere i messaggi
-            If File.Exists(Group_Page & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$") And Not File.Exists(Group_Page & "Lock.$$$") Then
+            If File.Exists(Group_Path & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$") And Not File.Exists(Group_Path & "Lock.$$$") Then
                 Dim s_old As String = ""
-                s_old = File.ReadAllText(Group_Page & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$")
+                s_old = File.ReadAllText(Group_Path & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$")
                 File.AppendAllText(File_Out, s_old)
-                File.Delete(Group_Page & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$")
+                File.Delete(Group_Path & IIf(Input_Portal = "", "TMB.DAT", Input_Portal) & ".$$$")
             End If
 
         End If
