@@ -19,12 +19,7 @@ Public Class GONG
                 Dim PRM_file__Path As String = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\cmdgong.prm"
                 Dim _resfile As New FileStream(PRM_file__Path, FileMode.Open, FileAccess.Read, FileShare.ReadWrite)
 
-                Dim nTermID As Integer = 1
-                Dim intCount As Integer
-                Dim rigaParam As Integer
                 Dim CodParamCompleto As String = ""
-                Dim CodParam As String = ""
-                Dim lpStringBuilder As String = ""
                 Dim found As Boolean = False
                 Dim NEWINST As Boolean = False
                 Dim Mac_Address As String = ""
@@ -276,21 +271,15 @@ Public Class GONG
         Dim Recover_Time As DateTime
         Dim w_startPath As String = System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\"
         Dim GNG_ELINK As String
-        Dim Local_Path As String
-        Dim Local_Path_command As String
         Dim local_Path_INPUT_ANA As String
         Dim Local_PATH_MSG As String
         Dim CMD_GNG_CNT As Integer = 0
         Dim Esito As Boolean
-        Dim Comando As String
-        Dim Msg As String
         Dim tmb_path As String
         Dim Local_PATH_INPUT_CAUS As String
         Dim Local_PATH_INPUT_ALARM As String
         Dim Chek_TMB_PATH As String
-        Dim T_Lista_Orari() As String = Nothing
         Dim DownLoadTime_Stringa As String
-        Dim MSG2 As String
         Dim scan_cont As Integer
         Dim Comando_file As String()
         Dim _Riga_da_Eseguire As String
@@ -663,7 +652,6 @@ Public Class GONG
             Dim msg_Val As String
             Dim Tot_timb As String
             Dim Read_out As String
-            Dim Num_Timb As String
 
             If File.Exists(Local_Path & "INTMEN.RET") Then
 
@@ -737,7 +725,6 @@ Public Class GONG
                     WriteToEventLog(Array_TERM(i).Mac_Address & " - " & Msg & Val(N_Timbrature) & msg2, 1, System.IO.Path.GetDirectoryName(System.AppDomain.CurrentDomain.BaseDirectory) & "\Log_GONG.txt")
                 End If
 
-                Verifica_NTIMB = Verifica_NTIMB
                 Exit Function
 
             Else
@@ -764,7 +751,6 @@ Public Class GONG
 
             Dim N_Timbrature As String = ""
             Dim msg_Val As String
-            Dim scan_cont As Integer
 
             While 1 = 1
 
@@ -807,7 +793,6 @@ Public Class GONG
 
                     End If
 
-                    Verifica_Esito_Comandi = Verifica_Esito_Comandi
                     Exit Function
                 End If
 
@@ -934,28 +919,27 @@ Public Class GONG
         Dim t_cont_intra As Integer
 
         Dim file_elink() As String = File.ReadAllLines(Nome_file_In)
-        Dim len_msg As String()
-        Dim tmb2 As String
+        Dim Campi As String()
 
         For i = 0 To file_elink.Count - 1
 
-            len_msg = file_elink(i).Split(",")
+            Campi = file_elink(i).Split(",")
             file_elink(i) = Microsoft.VisualBasic.Right(New String("0", 2) & i, 2) & ","
 
-            For j = 0 To len_msg.Count - 1
+            For j = 0 To Campi.Count - 1
                 If j = 0 Then
-                    file_elink(i) = file_elink(i) & Left(len_msg(j), 2) & ":" & Microsoft.VisualBasic.Right(len_msg(j), 2) & ","
+                    file_elink(i) = file_elink(i) & Left(Campi(j), 2) & ":" & Microsoft.VisualBasic.Right(Campi(j), 2) & ","
                 End If
                 If j = 2 Then
-                    file_elink(i) = file_elink(i) & len_msg(j) & ","
+                    file_elink(i) = file_elink(i) & Campi(j) & ","
                 End If
                 If j = 3 Then
                     t_cont_intra = 1
                     Do While t_cont_intra <= 7
                         If t_cont_intra = 7 Then
-                            file_elink(i) = file_elink(i) & IIf(Mid(len_msg(j), t_cont_intra, 1) = "1", "SI", "NO")
+                            file_elink(i) = file_elink(i) & IIf(Mid(Campi(j), t_cont_intra, 1) = "1", "SI", "NO")
                         Else
-                            file_elink(i) = file_elink(i) & IIf(Mid(len_msg(j), t_cont_intra, 1) = "1", "SI", "NO") & ","
+                            file_elink(i) = file_elink(i) & IIf(Mid(Campi(j), t_cont_intra, 1) = "1", "SI", "NO") & ","
                         End If
                         t_cont_intra = t_cont_intra + 1
                     Loop
