@@ -36,7 +36,7 @@ Public Structure X1HTTPReply
     Public Shared keepalivematchstring As String = "/keepalive"
     Public Shared keepalivereply As Boolean = True
     Public Shared onlinematchstring As String = "/online"
-    Public Shared onlineereply As Boolean = False
+    Public Shared onlinereply As Boolean = False
     Public Shared batchmatchstring As String = "/batch"
     Public Shared batchreply As Boolean = True
     Public Shared ack As Boolean = True
