@@ -105,7 +105,7 @@ Friend Class Converti_Ana
     ''' </summary>
     Public Sub Converti_File_Anagrafiche_CMD()
         Try
-            Dim i As String
+            Dim ID As String
             Dim n, cnt As Integer
             Dim dati() As String
             Dim dato, nome As String
@@ -117,7 +117,7 @@ Friend Class Converti_Ana
             output1 = ""    'dato compatto
             output2 = ""
             Righe_Out = ""
-            i = ""
+            ID = ""
 
 
             ' Each line is reset and parsed by one layout, chosen by its content: comma-separated
@@ -142,12 +142,12 @@ Friend Class Converti_Ana
                                     ' Field 2 is the badge code. The index order 2, 3, 6 matters,
                                     ' because each step extends the output2 built by the one
                                     ' before.
-                                    i = Assegna_ID(dati(cnt))
-                                    output2 = "RM " & i & " USERS" & Chr(32) & Chr(34) & i
+                                    ID = Assegna_ID(dati(cnt))
+                                    output2 = "RM " & ID & " USERS" & Chr(32) & Chr(34) & ID
                                     ' The badge code is left-padded with zeros and cut to its last
                                     ' 16 characters, so "12345" becomes "0000000000012345". The
                                     ' code appears twice, then the user ID follows.
-                                    output1 = "RM " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & " CARDS " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_" & "0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                                    output1 = "RM " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & " CARDS " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_" & "0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                                 ElseIf cnt = 3 Then
                                     dato = dati(cnt)
                                     dato = Replace(dato, "�", "e'")
@@ -168,9 +168,9 @@ Friend Class Converti_Ana
                             ' In shorter comma lines the code comes from field 2 and the name from
                             ' field 3, with no second name.
                             If cnt = 2 Then
-                                i = Assegna_ID(dati(cnt)) 'ID
-                                output2 = "RM " & i & " USERS" & Chr(32) & Chr(34) & i
-                                output1 = "RM " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & " CARDS " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_" & "0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                                ID = Assegna_ID(dati(cnt)) 'ID
+                                output2 = "RM " & ID & " USERS" & Chr(32) & Chr(34) & ID
+                                output1 = "RM " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & " CARDS " & "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_" & "0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
 
                             ElseIf cnt = 3 Then
                                 dato = dati(cnt)
@@ -205,9 +205,9 @@ Friend Class Converti_Ana
                             ' The character replacement runs after the name parts are joined, so
                             ' it covers both parts.
                             dato = Replace(dato, "�", "e'")
-                            i = Assegna_ID(nome) 'ID
-                            output2 = "RM " & i & " USERS" & Chr(32) & Chr(34) & i
-                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            ID = Assegna_ID(nome) 'ID
+                            output2 = "RM " & ID & " USERS" & Chr(32) & Chr(34) & ID
+                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
 
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000" & Chr(34)
 
@@ -230,10 +230,10 @@ Friend Class Converti_Ana
                                     dato = Replace(Trim(Mid(dati(cnt), InStr(dati(cnt), "}") + 1)), "|", "")
                                 End If
                             Next
-                            i = Assegna_ID(nome) 'ID
+                            ID = Assegna_ID(nome) 'ID
                             dato = Replace(dato, "�", "e'")
-                            output2 = "RM " & i & " USERS" & Chr(32) & Chr(34) & i
-                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            output2 = "RM " & ID & " USERS" & Chr(32) & Chr(34) & ID
+                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000" & Chr(34)
                         Else
 
@@ -246,9 +246,9 @@ Friend Class Converti_Ana
                             nome = Left(Righe_In(n), 14)
                             dato = Right(Righe_In(n), Len(Righe_In(n)) - 14)
                             dato = Replace(dato, "�", "e'")
-                            i = Assegna_ID(nome) 'ID
-                            output2 = "RM " & i & " USERS" & Chr(32) & Chr(34) & i
-                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            ID = Assegna_ID(nome) 'ID
+                            output2 = "RM " & ID & " USERS" & Chr(32) & Chr(34) & ID
+                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000" & Chr(34)
 
                         End If
@@ -260,10 +260,10 @@ Friend Class Converti_Ana
                         If Righe_In(n).Contains(" ") Then   'SE TROVO LO SPAZIO INTERPRETO IL FILE COME Z-ANAG VECCHIO TIPO 2
                             nome = Left(Righe_In(n), InStr(Righe_In(n), " ") - 1)
                             dato = Right(Righe_In(n), Len(Righe_In(n)) - (InStr(Righe_In(n), " ")) + 1)
-                            i = Assegna_ID(nome) 'ID
+                            ID = Assegna_ID(nome) 'ID
                             dato = Replace(dato, "�", "e'")
-                            output2 = "RM " & i & " USERS" & Chr(32) & Chr(34) & i
-                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            output2 = "RM " & ID & " USERS" & Chr(32) & Chr(34) & ID
+                            output1 = "RM " & "0_" & Right(New String("0", 16) & nome, 16) & " CARDS " & "0_" & Right(New String("0", 16) & nome, 16) & "_" & "0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000" & Chr(34)
 
                         End If
@@ -308,7 +308,7 @@ Friend Class Converti_Ana
     ''' </summary>
     Public Sub Converti_File_Anagrafiche_FILE()
         Try
-            Dim i As String
+            Dim ID As String
             Dim n, cnt As Integer
             Dim dati() As String
             Dim dato, nome As String
@@ -318,7 +318,7 @@ Friend Class Converti_Ana
             output1 = ""    'dato compatto
             output2 = ""
             Righe_Out = ""
-            i = ""
+            ID = ""
             Righe_Utenti = ""
 
 
@@ -333,11 +333,11 @@ Friend Class Converti_Ana
                         If dati.Count > 5 Then
                             If Left(dati(5), 2) = "00" Or Right("00" & n_term, 2) = Left(dati(5), 2) Then
                                 If cnt = 2 Then
-                                    i = Assegna_ID(dati(cnt))
+                                    ID = Assegna_ID(dati(cnt))
                                     ' Here the user record starts with the bare ID instead of an
                                     ' RM USERS command.
-                                    output2 = i
-                                    output1 = "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                                    output2 = ID
+                                    output1 = "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                                 ElseIf cnt = 3 Then
                                     dato = dati(cnt)
                                     dato = Replace(dato, "�", "e'")
@@ -352,9 +352,9 @@ Friend Class Converti_Ana
                             End If
                         Else
                             If cnt = 2 Then
-                                i = Assegna_ID(dati(cnt)) 'ID
-                                output2 = i
-                                output1 = "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                                ID = Assegna_ID(dati(cnt)) 'ID
+                                output2 = ID
+                                output1 = "0_" & Right(New String("0", 16) & dati(cnt), 16) & "_0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
 
                             ElseIf cnt = 3 Then
                                 dato = dati(cnt)
@@ -382,11 +382,11 @@ Friend Class Converti_Ana
                                 End If
                             Next
                             dato = Replace(dato, "�", "e'")
-                            i = Assegna_ID(nome) 'ID
-                            output2 = i
+                            ID = Assegna_ID(nome) 'ID
+                            output2 = ID
                             ' The card line keeps the CMD layout without its "RM ... CARDS"
                             ' prefix: "0_", the 16-character code, then the ID.
-                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000"
 
                         End If
@@ -403,10 +403,10 @@ Friend Class Converti_Ana
                                     dato = Replace(Trim(Mid(dati(cnt), InStr(dati(cnt), "}") + 1)), "|", "")
                                 End If
                             Next
-                            i = Assegna_ID(nome) 'ID
-                            output2 = i
+                            ID = Assegna_ID(nome) 'ID
+                            output2 = ID
                             dato = Replace(dato, "�", "e'")
-                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000"
 
                         Else
@@ -415,10 +415,10 @@ Friend Class Converti_Ana
                             dato = ""
                             nome = Left(Righe_In(n), 14)
                             dato = Right(Righe_In(n), Len(Righe_In(n)) - 14)
-                            i = Assegna_ID(nome) 'ID
-                            output2 = i
+                            ID = Assegna_ID(nome) 'ID
+                            output2 = ID
                             dato = Replace(dato, "�", "e'")
-                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000"
 
                         End If
@@ -426,10 +426,10 @@ Friend Class Converti_Ana
                         If Righe_In(n).Contains(" ") Then   'SE TROVO LO SPAZIO INTERPRETO IL FILE COME Z-ANAG VECCHIO TIPO 2
                             nome = Left(Righe_In(n), InStr(Righe_In(n), " ") - 1)
                             dato = Right(Righe_In(n), Len(Righe_In(n)) - (InStr(Righe_In(n), " ")) + 1)
-                            i = Assegna_ID(nome) 'ID
-                            output2 = i
+                            ID = Assegna_ID(nome) 'ID
+                            output2 = ID
                             dato = Replace(dato, "�", "e'")
-                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & i & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
+                            output1 = "0_" & Right(New String("0", 16) & nome, 16) & "_0000000000_" & ID & "_" & "0000000000_" & "0000000000_" & "1_" & "00"
                             output2 = output2 & "_0000_" & Left(dato & New String(Chr(32), 20), 20) & "_0000000000_0000000000_1_0_0000000000"
 
                         End If
