@@ -13,7 +13,7 @@ Partial Public Class E_Link
     ''' </summary>
     Public Sub Listening()
         Try
-            Do Until False
+            Do
                 If Stop_Elink Then Exit Do
                 Dim Client As TcpClient
                 Client = Listener.AcceptTcpClient()
